@@ -1,0 +1,56 @@
+Imports com.sap.bi.et.common.BExTextServices
+Imports System.ComponentModel.TypeConverter
+Imports com.sap.bi.et.common.BExControls.TreeViewCached
+Imports com.sap.bi.et.common.BExXMLServices
+Imports System.Drawing.Drawing2D
+Imports com.sap.bi.et.wad.conv.NIY
+
+Namespace NIY
+    ''' <summary>
+    ''' A converter with no steps. Both step arrays are empty, and the enum values have no step
+    ''' classes.
+    ''' </summary>
+    Public Class NIYConverter10
+        Inherits Converter
+        Public Enum EnumSteps
+            NIY = 1
+            NOOP = 111
+        End Enum
+
+        Public Sub New()
+            ' The display name and trace switch name are the same as NOOPConverter10's, so one
+            ' trace setting configures both. Only the ids differ.
+            MyBase.New("NOOP No Operation", "CONVERTER10")
+            oOrderSteps = New Integer() {}
+            oTypes = New System.Type() {}
+            oTraceSW = New TraceSwitch("WADNOOPConversion", "Wad Dummy Conversion")
+            InitArrays()
+        End Sub
+        Public ReadOnly Property TextOut() As String
+            Get
+                Return Me.oCurrText
+            End Get
+        End Property
+        Public ReadOnly Property XDocOut() As com.sap.bi.et.common.BExXMLServices.BExXMLDoc
+            Get
+                Return Nothing
+            End Get
+        End Property
+
+        Public ReadOnly Property TextPriorParser() As String
+            Get
+                ' Reports a debug failure and yields Nothing.
+                com.sap.bi.et.common.appl.Log.Debug.Fail("Not Relevant", "")
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Always shows the message and returns Aborted, whatever the input.
+        ''' </summary>
+        Public Function Convert() As IWADConversion.EnumConversionResult
+            Message.MsgBox("This Conversion is not Implemented Yet and will therefore fail now!", , "NIY")
+            Return IWADConversion.EnumConversionResult.Aborted
+        End Function
+
+    End Class
+End Namespace
