@@ -57,13 +57,13 @@ Friend MustInherit Class ConversionStep
         oTraceSW = iTraceSW
     End Sub
 
-    Friend ReadOnly Property StepText() As String
+    Friend ReadOnly Property StepText() As String Implements IWADConversionStep.StepText
         Get
             Return oStepText
         End Get
     End Property
 
-    Friend ReadOnly Property StepTextLong() As String
+    Friend ReadOnly Property StepTextLong() As String Implements IWADConversionStep.StepTextLong
         Get
             Return oStepText
         End Get
@@ -100,6 +100,16 @@ Friend MustInherit Class ConversionStep
 
         oState = IWADConversion.EnumState.Executing
     End Sub
+
+    ''' <summary>
+    ''' The base step resets its log rows and passes its input through unchanged.
+    ''' </summary>
+    Friend Overridable Function Execute() As Boolean Implements IWADConversionStep.Execute
+        ResetList()
+        oTextOut = oTextIn
+        oState = IWADConversion.EnumState.Executed
+        Return True
+    End Function
 
 #Region "ATTRIBUTE INTERFACE"
     Public ReadOnly Property State() As IWADConversion.EnumState Implements IWADConversionStep.State
@@ -186,4 +196,18 @@ Friend MustInherit Class ConversionStep
             End If
         End If
     End Sub
+
+    ''' <summary>
+    ''' Writes one log row of the given kind for the whole step, such as its completion.
+    ''' </summary>
+    Protected Sub Append2List(ByVal iType As CONVSTEP_LISTENTRY_TYPE, ByVal iComment As String, ByVal iLine As Integer, ByVal iPos As Integer, ByVal iLen As Integer, ByVal iIndex As Integer, ByVal iPrior As String, ByVal iAfter As String)
+        RecordStep(oTraceSW, IWADConversionStep.EnumStepState.OK, iComment, iIndex, iLine, iPos, iLen, iPrior, iAfter)
+    End Sub
 End Class
+
+''' <summary>
+''' The kind of a log row written through Append2List.
+''' </summary>
+Friend Enum CONVSTEP_LISTENTRY_TYPE
+    ceINFO
+End Enum

@@ -209,7 +209,7 @@ Public MustInherit Class Converter
 
     End Function
 
-    Public Sub Reset()
+    Public Sub Reset() Implements IWADConversion.Reset
         oCurrText = TextIN
         ' 0 makes step 1 the expected next step. The initial -1 makes the first DoExec call
         ' Reset.
@@ -283,7 +283,7 @@ Public MustInherit Class Converter
         Return CType(oSteps(iNo), ConversionStep)
     End Function
 
-    Public ReadOnly Property ConvStep(ByVal i As Integer) As IWADConversionStep
+    Public ReadOnly Property ConvStep(ByVal i As Integer) As IWADConversionStep Implements IWADConversionDetails.ConvStep
         Get
             Return GetConvStep(i)
         End Get
@@ -316,7 +316,7 @@ Public MustInherit Class Converter
         End Get
     End Property
 
-    Public ReadOnly Property NoSteps() As Integer
+    Public ReadOnly Property NoSteps() As Integer Implements IWADConversionDetails.NoSteps
         Get
             Return oOrderSteps.Length
         End Get

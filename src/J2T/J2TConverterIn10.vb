@@ -55,6 +55,16 @@ Namespace J2T
             End Get
         End Property
 
+        ''' <summary>
+        ''' The text that goes into the parser step: its input once it has run, else the current text.
+        ''' </summary>
+        Public ReadOnly Property TextPriorParser() As String
+            Get
+                If mStePARSEJSPDOC Is Nothing Then Return oCurrText
+                Return CType(mStePARSEJSPDOC, IWADConversionStep).TextIN
+            End Get
+        End Property
+
 
         Friend mSteJSPTagLib As ConversionStep
         Dim mfrmJSPTaglib As FrmConversionStepDetail

@@ -1,6 +1,6 @@
 Imports com.sap.bi.et.wad.conv.T32NIY
 Namespace NIY
-Public Class NIYConverter10
+Partial Public Class NIYConverter10
     Inherits Converter
 
 #Region "Steps"

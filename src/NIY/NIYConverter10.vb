@@ -10,22 +10,8 @@ Namespace NIY
     ''' A converter with no steps. Both step arrays are empty, and the enum values have no step
     ''' classes.
     ''' </summary>
-    Public Class NIYConverter10
+    Partial Public Class NIYConverter10
         Inherits Converter
-        Public Enum EnumSteps
-            NIY = 1
-            NOOP = 111
-        End Enum
-
-        Public Sub New()
-            ' The display name and trace switch name are the same as NOOPConverter10's, so one
-            ' trace setting configures both. Only the ids differ.
-            MyBase.New("NOOP No Operation", "CONVERTER10")
-            oOrderSteps = New Integer() {}
-            oTypes = New System.Type() {}
-            oTraceSW = New TraceSwitch("WADNOOPConversion", "Wad Dummy Conversion")
-            InitArrays()
-        End Sub
         Public ReadOnly Property TextOut() As String
             Get
                 Return Me.oCurrText

@@ -45,7 +45,7 @@ Namespace T32T
 			Dim Parametered As String
 			Dim XMPOUT As String = ""
 			'run migration rfc:
-			State.ServerCall("RSWAD.RSWAD_WEBPUB_CALL_SERVICE", Nothing)
+			appl.State.ServerCall("RSWAD.RSWAD_WEBPUB_CALL_SERVICE", Nothing)
 			' Exceptions from the call are handled and not rethrown, and XMPOUT then stays empty.
 			' State.Free below runs either way.
 			Try
@@ -58,7 +58,7 @@ Namespace T32T
 				Log.Debug.Exception("JSP-Conversion: ", ex)
 			End Try
 
-			State.Free()
+			appl.State.Free()
 			If iState <> 0 Then
 				' error message displayed
 			End If

@@ -54,7 +54,7 @@ Friend Class ConversionStepMIGTRANSFORM1
                 Dim lStrMessage As String
 
                 If CommunicationFactory.Connected Then
-                    State.ServerCall("RZX2.RZX2_MIG3X70_DATA_GET")
+                    appl.State.ServerCall("RZX2.RZX2_MIG3X70_DATA_GET")
                     Try
                         CommunicationFactory.RZX2.RZX2_MIG3X70_DATA_GET(lStrXSLTLowRFC, lStrXSLTHighRFC, lStrXSLTTransformRFC, _
                                                                         lStrXSLTFinalizerRFC, lStrXSLTTemplatePropertiesRFC, _
@@ -67,7 +67,7 @@ Friend Class ConversionStepMIGTRANSFORM1
                         lCpro.RETCODE = WADRFCMessageDisplay.ProcessRFCException(exc, lCpro.RETCODE, "RZX2_MIG3X70_DATA_GET")
                         Log.Debug.Exception("XSLT-Conversion: ", exc)
                     End Try
-                    State.Free()
+                    appl.State.Free()
                     If lCpro.RETCODE <> 0 Then
                     End If
                     'xslts are the transformation templates 
@@ -387,7 +387,7 @@ Friend Class ConversionStepMIGTRANSFORM1
         ' The template name is used only on the first call. Later calls with another name return
         ' the cached tables of the first template.
         If Not pLoaded Then 'do that only once
-            State.ServerCall("RZX2.RZX2_TEMPLATE_GET")
+            appl.State.ServerCall("RZX2.RZX2_TEMPLATE_GET")
             Dim lNProv As Integer
             Dim lStrmessage As String
             Dim litparams As sysCommunication.RZX2.RSZW_IPAR_TMPLGETTable
@@ -423,7 +423,7 @@ Friend Class ConversionStepMIGTRANSFORM1
             Catch ex As Exception
                 Log.Debug.Exception(ex)
             End Try
-            State.Free()
+            appl.State.Free()
             'save converted template params for future use
             pTemplate = lStrmessage
             pitparams = litparams
