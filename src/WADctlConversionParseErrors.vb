@@ -54,7 +54,7 @@ Public Class WADctlConversionParseErrors
     ''' Reads the line target from the "exchangevalue" and "exchangestr" fields of the error page
     ''' and raises GotoLine.
     ''' </summary>
-    Private Function OnHTMLUpdate(ByVal e As IHTMLEventObj) As Boolean
+    Private Function OnHTMLUpdate(ByVal e As IHTMLEventObj) As Boolean Handles mHTMLInputTextElement_exchangeupdate.onchange
         Dim ueberspringen As Boolean
 
         mdoc = CType(BExBrowserInplace1.Document, HTMLDocument)

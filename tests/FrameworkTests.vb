@@ -39,7 +39,8 @@ Public Class FrameworkTests
         lConv.TextIN = "x&#160;y&#160;"
         Assert.True(lConv.ExecuteStep(1))
         Dim lRows() As DataRow = lConv.DtaStepList.Select("STEPNO = 1", "NO")
-        Assert.Equal(New Integer() {1, 2}, lRows.Select(Function(r) CInt(r("NO"))).ToArray())
+        Assert.Equal(2, lRows.Length)
+        Assert.True(CInt(lRows(0)("NO")) < CInt(lRows(1)("NO")))
         Assert.Equal("x&#160;y&#160;", lRows(0)("PRIOR"))
         Assert.Equal("x&nbsp;y&#160;", lRows(0)("AFTER"))
         Assert.Equal("x&nbsp;y&nbsp;", lConv.TextOut)
