@@ -31,7 +31,7 @@ Namespace T2JSP11
 
                 Message.MsgBox("This Is beeing removed in favour of a Backend roundtrip TODO ")
                 ' The output is the reserialised document, not the original input text.
-                oTextOut = mLDoc.ToString
+                oTextOut = mLDoc.OuterXml
                 oState = IWADConversion.EnumState.Executed
                 Result = True
             Catch ex As Exception
