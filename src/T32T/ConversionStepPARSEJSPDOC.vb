@@ -145,11 +145,11 @@ Namespace T32T
             Dim sPrefix As String = "bwmimerep:///sap/bw/mime/"
 
             '/sap/bw/mime
-            sInpat = "([""' ])/sap/bw/mime"
+            sInpat = "([""' ])/sap/bw/mime/"
             sRepat = "$1" & sPrefix
             sTxt = DoRegEx(sTxt, sInpat, sRepat, RegexOptions.IgnoreCase)
             'Also mime?
-            sInpat = "([""' ])/mime"
+            sInpat = "([""' ])/mime/"
             sRepat = "$1" & sPrefix
             sTxt = DoRegEx(sTxt, sInpat, sRepat, RegexOptions.IgnoreCase)
 

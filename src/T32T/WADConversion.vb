@@ -206,9 +206,9 @@ Namespace T32T
             lMatch = lRg.Match(lTxt)
             While lMatch.Success
                 Dim lContents As String = lMatch.Groups(1).Captures(0).Value
-                Dim lPosSlash = lMatch.Index + lMatch.Length
+                Dim lPosSlash = lMatch.Index + lMatch.Length - 1
                 If lTxt.Substring(lPosSlash - 1, 1) <> "/" Then
-                    lTxt.Insert(lPosSlash, "/") 'insert ... if not yet contained
+                    lTxt = lTxt.Insert(lPosSlash, "/") 'insert ... if not yet contained
                 End If
                 ' Searching again from Index + 1 moves past the current tag, so each <meta> tag is
                 ' visited once.

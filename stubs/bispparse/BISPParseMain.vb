@@ -60,6 +60,8 @@ Namespace com.sap.bi.et.wad.bispparse
             "body", "colgroup", "dd", "dt", "head", "html", "li", "optgroup", "option", "p", "tbody", "td",
             "tfoot", "th", "thead", "tr"}
 
+        Private Shared ReadOnly sEntityRx As New Regex("&(#[0-9]+;|#[xX][0-9a-fA-F]+;|([A-Za-z][A-Za-z0-9]*);)?")
+
         Private Shared ReadOnly sRawTextTags As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
             "script", "style"}
 
@@ -84,6 +86,7 @@ Namespace com.sap.bi.et.wad.bispparse
         ''' One problem found.
         ''' </summary>
         Private Class ParseProblem
+            Public Seq As Integer
             Public Line As Integer
             Public Col As Integer
             Public Severity As ParseResults
@@ -93,7 +96,11 @@ Namespace com.sap.bi.et.wad.bispparse
         End Class
 
         Private ReadOnly mConfig As Config
-        Private ReadOnly mSource As String
+        Private mSource As String
+        ' Where the text being parsed starts in the template (1-based): markup inside a title is
+        ' parsed on its own, and its problems are moved to their place in the template.
+        Private mBaseLine As Integer = 1
+        Private mBaseCol As Integer = 1
         Private ReadOnly mOut As New StringBuilder
         Private ReadOnly mProblems As New List(Of ParseProblem)
         Private mRootCount As Integer
@@ -125,20 +132,7 @@ Namespace com.sap.bi.et.wad.bispparse
         End Function
 
         Private Function Run() As ParseResults
-            Dim lDoc As New HtmlDocument
-            lDoc.OptionCheckSyntax = True
-            lDoc.LoadHtml(mSource)
-
-            ' Unclosed tags are judged from the tree; the other complaints of the parse are taken over.
-            For Each lError As HtmlParseError In lDoc.ParseErrors
-                Dim lName As String = EndTagName(lError.SourceText)
-                Select Case lError.Code
-                    Case HtmlParseErrorCode.TagNotOpened
-                        Report(lError.Line, lError.LinePosition + 1, If(lName.Contains(":"), ParseResults.Error, ParseResults.Warning), lName, "003", lName)
-                    Case HtmlParseErrorCode.EndTagNotRequired, HtmlParseErrorCode.EndTagInvalidHere
-                        Report(lError.Line, lError.LinePosition + 1, ParseResults.Warning, lName, "014", lName)
-                End Select
-            Next
+            Dim lDoc As HtmlDocument = Parse(mSource)
 
             Dim lScope As New HashSet(Of String)(StringComparer.Ordinal) From {"xml", "xmlns"}
             WriteNodes(lDoc.DocumentNode.ChildNodes, lScope, True)
@@ -152,6 +146,55 @@ Namespace com.sap.bi.et.wad.bispparse
         End Function
 
 #Region "Writing the document"
+
+        ''' <summary>
+        ''' Parses iText. Unclosed tags are judged later from the tree; the other complaints of the
+        ''' parse are reported here.
+        ''' </summary>
+        Private Function Parse(ByVal iText As String) As HtmlDocument
+            Dim lDoc As New HtmlDocument
+            lDoc.OptionCheckSyntax = True
+            lDoc.LoadHtml(iText)
+            For Each lError As HtmlParseError In lDoc.ParseErrors
+                Dim lName As String = EndTagName(lError.SourceText)
+                Select Case lError.Code
+                    Case HtmlParseErrorCode.TagNotOpened
+                        Report(lError.Line, lError.LinePosition + 1, If(lName.Contains(":"), ParseResults.Error, ParseResults.Warning), lName, "003", lName)
+                    Case HtmlParseErrorCode.EndTagNotRequired, HtmlParseErrorCode.EndTagInvalidHere
+                        Report(lError.Line, lError.LinePosition + 1, ParseResults.Warning, lName, "014", lName)
+                End Select
+            Next
+            Return lDoc
+        End Function
+
+        ''' <summary>
+        ''' The parse takes a title's content as plain text; in a template it may hold tags (custom
+        ''' tags, objects), so markup in it is parsed on its own and written as markup.
+        ''' </summary>
+        Private Sub WriteTitleContent(ByVal iNode As HtmlNode, ByVal iScope As HashSet(Of String))
+            Dim lSaved() As Object = {mSource, mBaseLine, mBaseCol}
+            Dim lFirst As HtmlNode = iNode.FirstChild
+            MapPosition(lFirst.Line, lFirst.LinePosition + 1, mBaseLine, mBaseCol)
+            mSource = iNode.InnerHtml
+            Dim lDoc As HtmlDocument = Parse(mSource)
+            WriteNodes(lDoc.DocumentNode.ChildNodes, iScope, False)
+            mSource = CStr(lSaved(0))
+            mBaseLine = CInt(lSaved(1))
+            mBaseCol = CInt(lSaved(2))
+        End Sub
+
+        ''' <summary>
+        ''' The place in the template of line iLine, column iCol (1-based) of the text being parsed.
+        ''' </summary>
+        Private Sub MapPosition(ByVal iLine As Integer, ByVal iCol As Integer, ByRef eLine As Integer, ByRef eCol As Integer)
+            If iLine <= 1 Then
+                eLine = mBaseLine
+                eCol = mBaseCol + Math.Max(iCol, 1) - 1
+            Else
+                eLine = mBaseLine + iLine - 1
+                eCol = iCol
+            End If
+        End Sub
 
         Private Sub WriteNodes(ByVal iNodes As IEnumerable(Of HtmlNode), ByVal iScope As HashSet(Of String), ByVal iTop As Boolean)
             For Each lNode As HtmlNode In New List(Of HtmlNode)(iNodes)
@@ -188,11 +231,7 @@ Namespace com.sap.bi.et.wad.bispparse
                 WriteNodes(iNode.ChildNodes, iScope, iTop)
                 Return
             End If
-            If lCustom IsNot Nothing Then
-                If Not mConfig.SuppressKnownCustomTagWarning Then Report(lLine, lCol, ParseResults.Warning, lTagKey, "006", lName)
-            ElseIf lPrefix IsNot Nothing Then
-                If mConfig.CheckPrefixTags Then Report(lLine, lCol, ParseResults.Error, lTagKey, "005", lName)
-            ElseIf Not lKnown Then
+            If lPrefix Is Nothing AndAlso Not lKnown AndAlso lCustom Is Nothing Then
                 Report(lLine, lCol, ParseResults.Error, lTagKey, "004", lName)
             End If
 
@@ -223,16 +262,24 @@ Namespace com.sap.bi.et.wad.bispparse
                 lAttributes.Add(New KeyValuePair(Of String, String)(lAttrName, lValue))
             Next
 
+            ' A prefixed tag needs its prefix declared in XML (not in HTML); CheckPrefixTags wants it
+            ' declared as a custom tag too, and takes a declared namespace as a lesser fault.
             Dim lOutName As String = TagName(lName, lKnown)
-            If lPrefix IsNot Nothing AndAlso Not lScope.Contains(lPrefix) Then
+            If lPrefix IsNot Nothing AndAlso Not lScope.Contains(lPrefix) AndAlso mConfig.xHTML Then
                 Report(lLine, lCol, ParseResults.Error, lTagKey, "007", lPrefix, lName)
+            ElseIf lPrefix IsNot Nothing AndAlso lCustom Is Nothing AndAlso mConfig.CheckPrefixTags Then
+                Report(lLine, lCol, If(lScope.Contains(lPrefix), ParseResults.Warning, ParseResults.Error), lTagKey, "005", lName)
+            ElseIf lCustom IsNot Nothing AndAlso Not mConfig.SuppressKnownCustomTagWarning Then
+                Report(lLine, lCol, ParseResults.Warning, lTagKey, "006", lName)
             End If
-            For Each lAttr As KeyValuePair(Of String, String) In lAttributes
-                Dim lColon As Integer = lAttr.Key.IndexOf(":"c)
-                If lColon > 0 AndAlso Not lScope.Contains(lAttr.Key.Substring(0, lColon)) Then
-                    Report(lLine, lCol, ParseResults.Error, lTagKey, "007", lAttr.Key.Substring(0, lColon), lAttr.Key)
-                End If
-            Next
+            If mConfig.xHTML Then
+                For Each lAttr As KeyValuePair(Of String, String) In lAttributes
+                    Dim lColon As Integer = lAttr.Key.IndexOf(":"c)
+                    If lColon > 0 AndAlso Not lScope.Contains(lAttr.Key.Substring(0, lColon)) Then
+                        Report(lLine, lCol, ParseResults.Error, lTagKey, "007", lAttr.Key.Substring(0, lColon), lAttr.Key)
+                    End If
+                Next
+            End If
 
             ' Where the element ends: empty tags, and custom tags with white space before "&gt;" when
             ' SpaceGTIndicatesEmpty, hand what the parse nested in them on to their parent.
@@ -268,7 +315,7 @@ Namespace com.sap.bi.et.wad.bispparse
             Dim lMarked As Boolean = mConfig.TidyMark AndAlso lKnown AndAlso lName.Equals("head", StringComparison.OrdinalIgnoreCase)
             If lEmpty OrElse (Not iNode.HasChildNodes AndAlso Not lMarked AndAlso mConfig.xHTML AndAlso (lSelfClosed OrElse Not lKnown)) Then
                 mOut.Append(If(mConfig.xHTML, " />", ">"))
-                WriteNodes(iNode.ChildNodes, lScope, iTop)
+                WriteNodes(iNode.ChildNodes, iScope, iTop)
                 Return
             End If
 
@@ -276,6 +323,8 @@ Namespace com.sap.bi.et.wad.bispparse
             If lMarked Then WriteGeneratorMark()
             If lKnown AndAlso sRawTextTags.Contains(lName) Then
                 WriteRawText(iNode.InnerHtml)
+            ElseIf lKnown AndAlso lName.Equals("title", StringComparison.OrdinalIgnoreCase) AndAlso iNode.InnerHtml.Contains("<") Then
+                WriteTitleContent(iNode, lScope)
             Else
                 WriteNodes(iNode.ChildNodes, lScope, False)
             End If
@@ -298,7 +347,19 @@ Namespace com.sap.bi.et.wad.bispparse
             End If
         End Sub
 
+        ''' <summary>
+        ''' Text, escaped. Server script blocks left in the text lose their meaning by that, so each
+        ''' gives a warning.
+        ''' </summary>
         Private Sub WriteText(ByVal iText As String, ByVal iLine As Integer, ByVal iCol As Integer)
+            Dim lScript As Integer = iText.IndexOf("<%", StringComparison.Ordinal)
+            While lScript >= 0
+                Dim lLine As Integer = iLine
+                Dim lCol As Integer = iCol
+                Advance(iText, lScript, lLine, lCol)
+                Report(lLine, lCol, ParseResults.Warning, "", "019")
+                lScript = iText.IndexOf("<%", lScript + 2, StringComparison.Ordinal)
+            End While
             mOut.Append(NormalizeEntities(iText, iLine, iCol).Replace("<", "&lt;").Replace(">", "&gt;"))
         End Sub
 
@@ -381,9 +442,8 @@ Namespace com.sap.bi.et.wad.bispparse
         Private Function NormalizeEntities(ByVal iText As String, ByVal iLine As Integer, ByVal iCol As Integer) As String
             If iText.IndexOf("&"c) < 0 Then Return iText
             Dim lOut As New StringBuilder
-            Dim lRx As New Regex("&(#[0-9]+;|#[xX][0-9a-fA-F]+;|([A-Za-z][A-Za-z0-9]*);)?")
             Dim lLast As Integer = 0
-            For Each lMatch As Match In lRx.Matches(iText)
+            For Each lMatch As Match In sEntityRx.Matches(iText)
                 lOut.Append(iText, lLast, lMatch.Index - lLast)
                 lLast = lMatch.Index + lMatch.Length
                 If Not lMatch.Groups(1).Success Then
@@ -424,8 +484,12 @@ Namespace com.sap.bi.et.wad.bispparse
             Next
         End Sub
 
+        ''' <summary>
+        ''' An attribute value for the output. Line breaks and tabs become character references, so
+        ''' that loading the output as XML does not turn them into spaces.
+        ''' </summary>
         Private Shared Function EscapeAttribute(ByVal iValue As String) As String
-            Return iValue.Replace("<", "&lt;").Replace("""", "&quot;")
+            Return iValue.Replace("<", "&lt;").Replace("""", "&quot;").Replace(vbCr, "&#13;").Replace(vbLf, "&#10;").Replace(vbTab, "&#9;")
         End Function
 
         Private Shared Function EscapeText(ByVal iValue As String) As String
@@ -489,7 +553,8 @@ Namespace com.sap.bi.et.wad.bispparse
             {"015", "<&1> takes no content: its content was put after it"},
             {"016", "<&1> has no valid tag name"},
             {"017", "The document contains no element"},
-            {"018", "A document type declaration after the root element was dropped"}}
+            {"018", "A document type declaration after the root element was dropped"},
+            {"019", "A server script block was written as text"}}
 
         Private Sub Report(ByVal iLine As Integer, ByVal iCol As Integer, ByVal iSeverity As ParseResults, ByVal iTagKey As String, ByVal iMsg As String, ByVal ParamArray iArgs() As String)
             Dim lText As String = sMessages(iMsg)
@@ -500,7 +565,9 @@ Namespace com.sap.bi.et.wad.bispparse
             For i As Integer = iArgs.Length - 1 To 0 Step -1
                 lText = lText.Replace("&" & (i + 1).ToString(), iArgs(i))
             Next
-            mProblems.Add(New ParseProblem With {.Line = Math.Max(iLine, 1), .Col = Math.Max(iCol, 1), .Severity = iSeverity, .Key = iTagKey, .Msg = iMsg, .Text = lText})
+            Dim lLine, lCol As Integer
+            MapPosition(iLine, iCol, lLine, lCol)
+            mProblems.Add(New ParseProblem With {.Seq = mProblems.Count, .Line = Math.Max(lLine, 1), .Col = Math.Max(lCol, 1), .Severity = iSeverity, .Key = iTagKey, .Msg = iMsg, .Text = lText})
         End Sub
 
         ''' <summary>
@@ -512,7 +579,7 @@ Namespace com.sap.bi.et.wad.bispparse
             lOrdered.Sort(Function(a As ParseProblem, b As ParseProblem)
                               If a.Line <> b.Line Then Return a.Line.CompareTo(b.Line)
                               If a.Col <> b.Col Then Return a.Col.CompareTo(b.Col)
-                              Return mProblems.IndexOf(a).CompareTo(mProblems.IndexOf(b))
+                              Return a.Seq.CompareTo(b.Seq)
                           End Function)
             Dim lDoc As XmlDocument = mConfig.errxml
             If lDoc Is Nothing Then

@@ -110,7 +110,9 @@ Namespace com.sap.bi.et.wad.bispparse
         Public SuppressKnownCustomTagWarning As Boolean
 
         ''' <summary>
-        ''' A tag with a prefix that no custom tag declaration covers is an error.
+        ''' A tag with a prefix that no custom tag declaration covers is a problem: a warning when
+        ''' the prefix is declared as a namespace (xmlns:prefix), an error otherwise. (In XHTML an
+        ''' undeclared prefix is an error anyway.)
         ''' </summary>
         Public CheckPrefixTags As Boolean
 

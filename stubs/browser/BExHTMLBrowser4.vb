@@ -113,7 +113,8 @@ Namespace com.sap.bi.et.common.BExHTMLBrowser
         End Sub
 
         ''' <summary>
-        ''' Reads the page file behind iUrl, or Nothing when there is none or it is no XHTML page.
+        ''' Reads the page file behind iUrl, or Nothing when there is none or it cannot be read. An
+        ''' HTML page that is not well-formed is first made so by the markup parser.
         ''' </summary>
         Private Shared Function LoadPage(ByVal iUrl As String) As XmlDocument
             Dim lPath As String = iUrl
@@ -126,12 +127,25 @@ Namespace com.sap.bi.et.common.BExHTMLBrowser
             Dim lSettings As New XmlReaderSettings
             lSettings.DtdProcessing = DtdProcessing.Ignore
             lSettings.XmlResolver = Nothing
+            Dim lDoc As New XmlDocument
+            lDoc.XmlResolver = Nothing
             Try
-                Dim lDoc As New XmlDocument
-                lDoc.XmlResolver = Nothing
                 Using lReader As XmlReader = XmlReader.Create(lPath, lSettings)
                     lDoc.Load(lReader)
                 End Using
+                Return lDoc
+            Catch ex As XmlException
+            End Try
+            Try
+                Dim lConfig As New com.sap.bi.et.wad.bispparse.Config
+                lConfig.xHTML = True
+                lConfig.TidyMark = False
+                lConfig.SAPDiscardDocTypeNodes = True
+                Dim lOut As New StringWriter
+                com.sap.bi.et.wad.bispparse.BISPParseMain.Main(lPath, New StringReader(File.ReadAllText(lPath)), lOut, Nothing, lConfig)
+                lDoc = New XmlDocument
+                lDoc.XmlResolver = Nothing
+                lDoc.LoadXml(lOut.ToString())
                 Return lDoc
             Catch ex As XmlException
                 Return Nothing

@@ -41,16 +41,16 @@ Namespace com.sap.bi.et.common
         End Function
 
         ''' <summary>
-        ''' The index of line iRow (0-based), position iCol (1-based) in iText: the inverse of
-        ''' Index2LinePos. A position past the end of the line gives the index of the line end.
-        ''' Returns -1 when the line does not exist or iCol is below 1.
+        ''' The index of line iRow, position iCol in iText, both as the editor shows them (from 1):
+        ''' line iRow is line iRow - 1 of Index2LinePos. A position past the end of the line gives
+        ''' the index of the line end. Returns -1 when the line does not exist or iCol is below 1.
         ''' </summary>
         Public Shared Function CalcIndexFromLinePos(ByVal iText As String, ByVal iRow As Integer, ByVal iCol As Integer) As Integer
-            If iText Is Nothing OrElse iRow < 0 OrElse iCol < 1 Then Return -1
+            If iText Is Nothing OrElse iRow < 1 OrElse iCol < 1 Then Return -1
             Dim lLineStart As Integer = 0
             Dim lLine As Integer = 0
             Dim i As Integer = 0
-            While lLine < iRow
+            While lLine < iRow - 1
                 If i >= iText.Length Then Return -1
                 Dim lEnd As Integer = LineBreakLength(iText, i)
                 If lEnd > 0 Then

@@ -95,11 +95,12 @@ Namespace com.sap.bi.et.common.BExXMLServices
         End Sub
 
         ''' <summary>
-        ''' The full file name the document was loaded from or cached in (Nothing before
-        ''' LoadFile or AssureCached).
+        ''' The full file name the document was loaded from or cached in; a document that has
+        ''' neither is cached first.
         ''' </summary>
         Public ReadOnly Property URN() As String
             Get
+                If mURN Is Nothing Then AssureCached()
                 Return mURN
             End Get
         End Property

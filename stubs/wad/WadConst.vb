@@ -21,7 +21,7 @@ Namespace com.sap.bi.et.wad.wadconst
 
         ''' <summary>Full path of a file or folder below the data folder.</summary>
         Friend Shared Function PathOf(ByVal ParamArray iParts() As String) As String
-            Dim lPath As String = Path.Combine(Path.GetDirectoryName(GetType(DataFiles).Assembly.Location), "data")
+            Dim lPath As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(DataFiles).Assembly.CodeBase).LocalPath), "data")
             For Each lPart As String In iParts
                 lPath = Path.Combine(lPath, lPart)
             Next
