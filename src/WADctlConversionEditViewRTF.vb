@@ -326,7 +326,7 @@ Partial Public Class WADctlConversionEditViewRTF
     Private Sub RTFEditVerify()
         'Parse Errors detected? 
         Dim sInput As String
-        Dim iParseResult As BISPParseMain.ParseResults
+        Dim iParseResult As BISPParseMain.ParseResults = ParseAndAnalyse(Me.oMyTemplate, Me.ocxRTFHTML.Text, sInput, Me.ctlConvParseErrors)
 
 
         If iParseResult <> BISPParseMain.ParseResults.Success Then
@@ -833,7 +833,7 @@ Partial Public Class WADctlConversionEditViewRTF
 	End Sub
 
 	Public Sub btnXMLTest_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnXMLTest.Click
-		DoLoadText()
+		If Not DoLoadText() Then Exit Sub
 		RTFParseToUpdatedTemplate()
 
 	End Sub

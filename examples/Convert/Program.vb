@@ -35,13 +35,9 @@ Module Program
     ''' </summary>
     Private Function RunBatch(ByVal iKind As String, ByVal iText As String) As String
         BExTrace.TrcBatch.Level = TraceLevel.Error
-        If iKind = "t3x" Then
-            Dim lT3x As New T32T.T32TConverterIn10
-            If Converted(lT3x, iText) Then Return lT3x.TextOut
-        Else
-            Dim lJsp As New J2T.J2TConverterIn10
-            If Converted(lJsp, iText) Then Return lJsp.TextOut
-        End If
+        Dim lConv As IWADConversionDetails
+        If iKind = "t3x" Then lConv = New T32T.T32TConverterIn10 Else lConv = New J2T.J2TConverterIn10
+        If Converted(lConv, iText) Then Return lConv.TextOut
         Return Nothing
     End Function
 
@@ -79,7 +75,7 @@ Module Program
                                        End Sub
             lForm.Controls.AddRange(New Control() {lVerbose, lShort, lConvert})
             If lForm.ShowDialog() <> DialogResult.OK Then Return Nothing
-            Return lConv.TextOut
+            Return lShort.TextOut
         End If
         Dim lConvJ As New J2T.J2TConverterIn10
         Dim lShortJ As New CtlWadConversionShort With {.Dock = DockStyle.Top}

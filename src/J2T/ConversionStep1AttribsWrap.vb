@@ -51,7 +51,7 @@ Namespace J2T
             'Masking unquoted attributes
             '<div var= <%= iclass %>
             lInpat = "(\s*)([A-Z0-9a-z]+)=<%((.(?!%>))*.?)%>(\s*(([^>](?!%>))*))>"
-            lStep = DoRegEx(lStep, lInpat, "$1$4><bi:jspattribute style=""noquotes"" name=""$2""><%$3%></bi:jspattribute>")
+            lStep = DoRegEx(lStep, lInpat, "$1$5><bi:jspattribute style=""noquotes"" name=""$2""><%$3%></bi:jspattribute>")
 
             oTextOut = lStep
             oState = IWADConversion.EnumState.Executed

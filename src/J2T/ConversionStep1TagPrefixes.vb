@@ -62,7 +62,7 @@ Namespace J2T
             Dim lRegEx As Regex
             'This is the syntax since JSP spec 1.2
             '<%@ taglib uri=”uri” prefix=”string” %>
-            LInpat = "<%@\s*taglib\s+uri=[""']([^""']*)[""']\s+prefix=[""']([^""']*)[""'].* %>"
+            LInpat = "<%@\s*taglib\s+uri=[""']([^""']*)[""']\s+prefix=[""']([^""']*)[""'].*%>"
             lRegEx = New Regex(LInpat, RegexOptions.IgnoreCase)
             Dim lMatch As Match
             lMatch = lRegEx.Match(oTextIn)
@@ -76,7 +76,7 @@ Namespace J2T
 
             'This was the syntax before JSP spec 1.2
             '<%@ prefix=”string” taglib uri=”uri” %>
-            LInpat = "<%@\s*prefix=[""']([^""']*)[""']\s+taglib\s+uri=[""']([^""']*)[""'].* %>"
+            LInpat = "<%@\s*prefix=[""']([^""']*)[""']\s+taglib\s+uri=[""']([^""']*)[""'].*%>"
             lRegEx = New Regex(LInpat, RegexOptions.IgnoreCase)
             lMatch = lRegEx.Match(oTextIn)
             While Not (lMatch Is Nothing) AndAlso lMatch.Success

@@ -57,7 +57,7 @@ Namespace J2T
             'Insert namespaces into bi:bisp
             Dim lMatch As System.Text.RegularExpressions.Match
             'Make sure to have a detailed message box here
-            Dim lrxbisp = New Regex("<bi:bisp\s([^>]*)>") 'synchronize with BSPTag Constant
+            Dim lrxbisp = New Regex("<bi:bisp(?=[\s/>])([^>]*)>") 'synchronize with BSPTag Constant
 
             If Not lrxbisp.Match(lStep).Success Then
                 Dim lSave As String = lStep

@@ -20,6 +20,13 @@ Namespace com.sap.bi.et.Communication
         Public ID As String = ""
         Public NUMBER As String = ""
         Public MESSAGE As String = ""
+
+        ''' <summary>
+        ''' The message as one line: type, class, number and text.
+        ''' </summary>
+        Public Overrides Function ToString() As String
+            Return TYPE & " " & ID & " " & NUMBER & ": " & MESSAGE
+        End Function
     End Class
 
     ''' <summary>

@@ -176,7 +176,7 @@ Namespace com.sap.bi.et.common.BExXMLServices
                 lSettings.ConformanceLevel = ConformanceLevel.Auto
                 lSettings.OmitXmlDeclaration = True
                 Using lWriter As XmlWriter = XmlWriter.Create(lSW, lSettings)
-                    iXslt.Transform(Me, If(iArgs Is Nothing, Nothing, iArgs.XsltArguments), lWriter, New XmlUrlResolver)
+                    iXslt.Transform(New System.Xml.XPath.XPathDocument(New StringReader(Me.OuterXml)), If(iArgs Is Nothing, Nothing, iArgs.XsltArguments), lWriter, New XmlUrlResolver)
                 End Using
                 Dim lText As String = lSW.ToString
                 If lText.Trim.Length > 0 Then lResult.LoadXml(lText)

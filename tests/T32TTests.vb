@@ -1,0 +1,278 @@
+Imports System.Xml
+Imports Xunit
+Imports com.sap.bi.et.wad.conv
+Imports com.sap.bi.et.common
+
+''' <summary>
+''' The 3.x template conversion (T32T.T32TConverterIn10) against the server stand-in's repository
+''' (template WADTEST_3X: library item LIB_TABLE_1, chart customizing of CHART_1).
+''' </summary>
+Public Class T32TTests
+
+    Private Const cBI As String = "http://xml.sap.com/2005/01/bi/wad/bisp"
+    Private Const cH As String = "http://www.w3.org/TR/REC-html40"
+
+    Private Shared ReadOnly sRepository As String = IO.Path.Combine(IO.Path.GetDirectoryName(New Uri(
+        GetType(com.sap.bi.et.Communication.CommunicationFactory).Assembly.CodeBase).LocalPath), "data", "repository")
+
+    Public Sub New()
+        BExTrace.TrcBatch.Level = TraceLevel.Error
+        Environment.SetEnvironmentVariable("WAD_SERVER_REPOSITORY", sRepository)
+        ' library items recorded by an earlier conversion are handed out, so this one starts anew
+        Converter.GetLibraryItems()
+    End Sub
+
+    ''' <summary>An older template with all the object blocks, tags and paths the conversion treats.</summary>
+    Private Const cTemplate As String =
+        "<!DOCTYPE HTML PUBLIC ""-//W3C//DTD HTML 4.0 Transitional//EN"">" & vbCrLf &
+        "<HTML><HEAD><TITLE>Sales</TITLE></HEAD><BODY>" & vbCrLf &
+        "<object><param name=""OWNER"" value=""SAP_BW""><param name=""CMD"" value=""SET_DATA_PROVIDER"">" &
+        "<param name=""NAME"" value=""DP_1""><param name=""QUERY"" value=""Q1"">" &
+        "<param name=""FILTER_IOBJNM_1"" value=""0CALYEAR""><param name=""FILTER_VALUE_1"" value=""2004"">DATA_PROVIDER: DP_1</object>" & vbCrLf &
+        "<object><param name=""OWNER"" value=""SAP_BW""><param name=""CMD"" value=""SET_PROPERTIES"">" &
+        "<param name=""TEMPLATE_ID"" value=""WADTEST_3X"">TEMPLATE PROPERTIES</object>" & vbCrLf &
+        "<object><param name=""OWNER"" value=""SAP_BW""><param name=""CMD"" value=""GET_ITEM""><param name=""NAME"" value=""TABLE_1"">" &
+        "<param name=""ITEM_CLASS"" value=""CL_RSR_WWW_ITEM_GRID""><param name=""DATA_PROVIDER"" value=""DP_1"">ITEM: TABLE_1</object>" & vbCrLf &
+        "<object><param name=""OWNER"" value=""SAP_BW""><param name=""CMD"" value=""GET_ITEM""><param name=""NAME"" value=""LIB_1"">" &
+        "<param name=""ITEM_ID"" value=""LIB_TABLE_1"">ITEM: LIB_1</object>" & vbCrLf &
+        "<object><param name=""OWNER"" value=""SAP_BW""><param name=""CMD"" value=""GET_ITEM""><param name=""NAME"" value=""CHART_1"">" &
+        "<param name=""ITEM_CLASS"" value=""CL_RSR_WWW_ITEM_CHART""><param name=""DATA_PROVIDER"" value=""DP_1"">ITEM: CHART_1</object>" & vbCrLf &
+        "<p><img src=""/sap/bw/mime/BEx/Icons/logo.gif""><a href=""<SAP_BW_URL DATA_PROVIDER=""DP_1"" CMD=""RESET"">"">Reset</a></p>" & vbCrLf &
+        "<p><SAP_BW_TEXT PROGRAM=""ZPROG"" KEY=""ZKEY""></p>" & vbCrLf &
+        "</BODY></HTML>"
+
+    Private Shared Function NewConverter(ByVal iText As String) As T32T.T32TConverterIn10
+        Dim lConv As New T32T.T32TConverterIn10
+        lConv.TextIN = iText
+        Return lConv
+    End Function
+
+    ''' <summary>Runs one step alone on the given text and returns its output.</summary>
+    Private Shared Function RunStep(ByVal iNo As Integer, ByVal iText As String) As String
+        Dim lConv As T32T.T32TConverterIn10 = NewConverter(iText)
+        Assert.True(lConv.ExecuteStep(iNo))
+        Return lConv.ConvStep(iNo).TextOut
+    End Function
+
+    Private Shared Function Load(ByVal iText As String, ByRef eNs As XmlNamespaceManager) As XmlDocument
+        Dim lDoc As New XmlDocument
+        lDoc.LoadXml(iText)
+        eNs = New XmlNamespaceManager(lDoc.NameTable)
+        eNs.AddNamespace("bi", cBI)
+        eNs.AddNamespace("h", cH)
+        eNs.AddNamespace("cc", "http://xml.sap.com/2005/01/graphics/chartengine/cu")
+        Return lDoc
+    End Function
+
+    Private Shared Function Bisp(ByVal iBody As String) As String
+        Return "<bi:bisp xmlns:bi=""" & cBI & """ xmlns=""" & cH & """><html><head/><body>" & iBody & "</body></html></bi:bisp>"
+    End Function
+
+    <Fact>
+    Public Sub ConvertTurnsAnOlderTemplateIntoTheTemplateXml()
+        Dim lConv As T32T.T32TConverterIn10 = NewConverter(cTemplate)
+        Assert.Equal(IWADConversion.EnumConversionResult.Success, lConv.Convert())
+
+        ' READXML's document stays the converter's document; the result is the last step's text.
+        Assert.NotNull(lConv.XDocOut)
+        Assert.Equal(IWADConversion.EnumState.Initial, lConv.ConvStep(T32T.T32TConverterIn10.EnumSteps.UNFOLDTEXTBWURL).State)
+        Dim lNs As XmlNamespaceManager = Nothing
+        Dim lDoc As XmlDocument = Load(CType(lConv, IWADConversion).TextOut, lNs)
+
+        Assert.Equal("bi:bisp", lDoc.DocumentElement.Name)
+        Assert.Equal(cH, lDoc.DocumentElement.GetAttribute("xmlns"))
+        Assert.NotNull(lDoc.SelectSingleNode("/bi:bisp/h:html/h:head/h:meta[@http-equiv='Content-Type']", lNs))
+        Assert.Equal("0CALYEAR", lDoc.SelectSingleNode("//bi:data_provider[@name='DP_1']/bi:param[@name='FILTER_COLLECTION']" &
+            "/bi:param[@name='FILTER'][@index='1']/bi:param[@name='FILTER_IOBJNM']/@value", lNs).Value)
+        Assert.Equal("WADTEST_3X", lDoc.SelectSingleNode("//bi:item[@type='CL_RSR_WWW_TEMPLATE_PROPERTIES']/bi:param[@name='TEMPLATE_ID']/@value", lNs).Value)
+        Assert.NotNull(lDoc.SelectSingleNode("//bi:item[@name='TABLE_1'][@type='CL_RSR_WWW_ITEM_GRID']/bi:param[@name='DATA_PROVIDER'][@value='DP_1']", lNs))
+
+        ' the library item is typed from the server and recorded as reusable item
+        Dim lLib As XmlElement = CType(lDoc.SelectSingleNode("//bi:item[@name='LIB_1']", lNs), XmlElement)
+        Assert.Equal("CL_RSR_WWW_ITEM_GRID", lLib.GetAttribute("type"))
+        Assert.Equal("LIB_TABLE_1", lLib.GetAttribute("webitem"))
+        Assert.True(Converter.ContainsRWI)
+
+        Assert.NotNull(lDoc.SelectSingleNode("//bi:item[@name='CHART_1']/bi:param[@name='CHART_CUSTOMIZING']/cc:SAPChartCustomizing", lNs))
+        Assert.NotNull(lDoc.SelectSingleNode("//h:img[@src='bwmimerep:///sap/bw/mime/BEx/Icons/logo.gif']", lNs))
+        Assert.StartsWith("[SAP_BW_URL:", lDoc.SelectSingleNode("//h:a/@href", lNs).Value)
+        Assert.DoesNotContain("DOCTYPE", lConv.ConvStep(1).TextOut)
+        Assert.Empty(lDoc.SelectNodes("//h:object", lNs))
+    End Sub
+
+    <Fact>
+    Public Sub StepsRunByNumberAlsoUnfoldUrlsAndTexts()
+        Dim lConv As T32T.T32TConverterIn10 = NewConverter(cTemplate)
+        For lNo As Integer = 1 To 14
+            Assert.True(lConv.ExecuteStep(lNo), "step " & lNo)
+        Next
+        Dim lNs As XmlNamespaceManager = Nothing
+        Dim lDoc As XmlDocument = Load(CType(lConv, IWADConversion).TextOut, lNs)
+
+        Dim lCmd As XmlElement = CType(lDoc.SelectSingleNode("//h:a/bi:attribute[@name='href']/bi:command", lNs), XmlElement)
+        Assert.Equal("RESET", lCmd.GetAttribute("type"))
+        Assert.Equal("DP_1", lCmd.SelectSingleNode("bi:param[@name='DATA_PROVIDER']/@value", lNs).Value)
+        Assert.Empty(lDoc.SelectNodes("//h:a/@href", lNs))
+        Dim lText As XmlElement = CType(lDoc.SelectSingleNode("//h:p/bi:text", lNs), XmlElement)
+        Assert.Equal("ZPROG", lText.GetAttribute("program"))
+        Assert.Equal("ZKEY", lText.GetAttribute("key"))
+    End Sub
+
+    <Fact>
+    Public Sub MaskingHidesUrlAndTextTagsAndDropsTheDoctype()
+        Dim lOut As String = RunStep(1,
+            "<!DOCTYPE html PUBLIC ""x"">" & vbLf &
+            "<a href=""<SAP_BW_URL DATA_PROVIDER=""DP"" CMD=""RESET"">"">r</a>" & vbLf &
+            "<td><SAP_BW_TEXT program=ZP key=ZK/> </td>")
+        Assert.Equal(vbLf & "<a href=""[SAP_BW_URL:_x0020_DATA_PROVIDER_x003D__x0022_DP_x0022__x0020_CMD_x003D__x0022_RESET_x0022_:SAP_BW_URL]"">r</a>" & vbLf &
+            "<td>[SAP_BW_TEXT:_x0020_PROGRAM_x003D__x0022_ZP_x0022__x0020_KEY_x003D__x0022_ZK_x0022__x002F_:SAP_BW_TEXT] </td>", lOut)
+
+        ' mime paths get the mime repository prefix, once
+        Assert.Equal("<img src=""bwmimerep:///sap/bw/mime/a.gif""/><img src='bwmimerep:///sap/bw/mime/b.gif'/>",
+            RunStep(2, "<img src=""/sap/bw/mime/a.gif""/><img src='/mime/b.gif'/>"))
+    End Sub
+
+    <Fact>
+    Public Sub NamespaceStepPrefixesBiTagsAndClosesMetaTags()
+        Assert.Equal("<html xmlns=""http://www.w3.org/TR/REC-html40"" ><head><meta name=""a"" content=""b""/><meta name=""c""/></head>" &
+            "<bi:CWWorksetPage x=""1""></bi:CWWorksetPage></html>",
+            RunStep(4, "<HTML><head><META name=""a"" content=""b""><meta name=""c""/></head><CWWorksetPage x=""1""></CWWorksetPage></html>"))
+    End Sub
+
+    <Fact>
+    Public Sub FoldingFollowsTheParameterMapCategories()
+        Dim lOut As String = RunStep(10, Bisp(
+            "<bi:data_provider name=""DP""><bi:param name=""FILTER_IOBJNM_1"" value=""A""/><bi:param name=""FILTER_VALUE_1"" value=""1""/>" &
+            "<bi:param name=""FILTER_IOBJNM_2"" value=""B""/><bi:param name=""QUERY_3"" value=""Q""/></bi:data_provider>" &
+            "<bi:item name=""NB"" type=""CL_RSR_WWW_ITEM_NAV_BLOCK""><bi:param name=""IOBJNM_1"" value=""X""/><bi:param name=""IOBJNM_2"" value=""Y""/>" &
+            "<bi:param name=""MYPARAM_4"" value=""M""/></bi:item>" &
+            "<bi:item name=""DD"" basetype=""CL_RSR_WWW_ITEM_FILTER_DDOWN"" type=""Z""><bi:param name=""IOBJNM_1"" value=""X""/></bi:item>"))
+        Dim lNs As XmlNamespaceManager = Nothing
+        Dim lDoc As XmlDocument = Load(lOut, lNs)
+
+        ' compound collection: parameters with one suffix share one indexed entry
+        Dim lFilters As XmlNodeList = lDoc.SelectNodes("//bi:data_provider/bi:param[@name='FILTER_COLLECTION'][@type='UNORDEREDLIST']/bi:param[@name='FILTER']", lNs)
+        Assert.Equal(2, lFilters.Count)
+        Assert.Equal("1", CType(lFilters(0), XmlElement).GetAttribute("index"))
+        Assert.Equal("A|1", lFilters(0).SelectSingleNode("bi:param[@name='FILTER_IOBJNM']/@value", lNs).Value & "|" &
+            lFilters(0).SelectSingleNode("bi:param[@name='FILTER_VALUE']/@value", lNs).Value)
+        Assert.Equal("2", CType(lFilters(1), XmlElement).GetAttribute("index"))
+        ' atomic: the suffix is dropped without an index
+        Assert.Equal("", CType(lDoc.SelectSingleNode("//bi:data_provider/bi:param[@name='QUERY'][@value='Q']", lNs), XmlElement).GetAttribute("index"))
+        ' collection of the item's own type: one indexed entry each
+        Assert.Equal(2, lDoc.SelectNodes("//bi:item[@name='NB']/bi:param[@name='CHARACTERISTICS_LIST']/bi:param[@name='IOBJNM'][@index]", lNs).Count)
+        ' an unknown suffixed name goes into an ordered list of its own
+        Assert.NotNull(lDoc.SelectSingleNode("//bi:item[@name='NB']/bi:param[@name='MYPARAM_LIST'][@type='ORDEREDLIST']/bi:param[@name='MYPARAM'][@index='4']", lNs))
+        ' the basetype decides over the type
+        Assert.NotNull(lDoc.SelectSingleNode("//bi:item[@name='DD']/bi:param[@name='IOBJNM'][@value='X'][not(@index)]", lNs))
+    End Sub
+
+    <Fact>
+    Public Sub CommandsAreUnfoldedFromUrlsAndHandmadeLinks()
+        Dim lNs As XmlNamespaceManager = Nothing
+        Dim lDoc As XmlDocument = Load(RunStep(12, Bisp(
+            "<a href=""[SAP_BW_URL:_x0020_CMD_x003D__x0022_LDOC_x0022__x0020_TEMPLATE_ID_x003D_T2:SAP_BW_URL]"">a</a>" &
+            "<a href=""x.htm?[SAP_BW_URL:_x0020_DATA_PROVIDER_x003D_DP:SAP_BW_URL]"">b</a>" &
+            "<bi:templateproperties><bi:param name=""TEMPLATE_ID"" value=""T""/></bi:templateproperties>")), lNs)
+        Dim lLinks As XmlNodeList = lDoc.SelectNodes("//h:a", lNs)
+
+        ' a whole URL becomes a typed command, and the attribute goes
+        Dim lCmd As XmlElement = CType(lLinks(0).SelectSingleNode("bi:attribute[@name='href']/bi:command", lNs), XmlElement)
+        Assert.Equal("LDOC", lCmd.GetAttribute("type"))
+        Assert.Equal("T2", lCmd.SelectSingleNode("bi:param[@name='TEMPLATE_ID']/@value", lNs).Value)
+        Assert.Empty(lCmd.SelectNodes("bi:param[@name='CMD']", lNs))
+        Assert.Equal("", CType(lLinks(0), XmlElement).GetAttribute("href"))
+        ' a URL inside other text keeps the attribute and asks for manual work
+        Assert.StartsWith("x.htm?", CType(lLinks(1), XmlElement).GetAttribute("href"))
+        Assert.Contains("MANUALWORK", lLinks(1).SelectSingleNode("comment()").Value)
+        Assert.Equal("DP", lLinks(1).SelectSingleNode("bi:attribute/bi:command/bi:param[@name='DATA_PROVIDER']/@value", lNs).Value)
+        Assert.NotNull(lDoc.SelectSingleNode("//bi:item[@type='CL_RSR_WWW_TEMPLATE_PROPERTIES']/bi:param[@name='TEMPLATE_ID']", lNs))
+
+        ' handmade links: name=value pairs after cmd= become the command's params
+        lDoc = Load(RunStep(11, Bisp("<a href=""/b?cmd=ldoc&amp;template_id='a&amp;b'&amp;x=1"">c</a>")), lNs)
+        lCmd = CType(lDoc.SelectSingleNode("//h:a/bi:attribute[@name='href']/bi:command", lNs), XmlElement)
+        Assert.Equal("LDOC", lCmd.GetAttribute("type"))
+        Assert.Equal("a&b", lCmd.SelectSingleNode("bi:param[@name='TEMPLATE_ID']/@value", lNs).Value)
+        Assert.Equal("1", lCmd.SelectSingleNode("bi:param[@name='X']/@value", lNs).Value)
+    End Sub
+
+    <Fact>
+    Public Sub LibraryItemsAreTypedFromTheServer()
+        Dim lConv As T32T.T32TConverterIn10 = NewConverter(Bisp(
+            "<bi:item type=""CL_RSR_WWW_TEMPLATE_PROPERTIES""><bi:param name=""TEMPLATE_ID"" value=""WADTEST_3X""/></bi:item>" &
+            "<bi:item name=""LIB_1""><bi:param name=""ITEM_ID"" value=""lib_table_1""/></bi:item>" &
+            "<bi:item name=""LIB_2""><bi:param name=""ITEM_ID"" value=""NOT_STORED""/></bi:item>" &
+            "<bi:item name=""__ANCHORID__1""><bi:param name=""ITEM_ID"" value=""LIB_TABLE_1""/></bi:item>"))
+        Assert.True(lConv.ExecuteStep(13))
+        Dim lNs As XmlNamespaceManager = Nothing
+        Dim lDoc As XmlDocument = Load(lConv.ConvStep(13).TextOut, lNs)
+
+        Assert.Equal("CL_RSR_WWW_ITEM_GRID", lDoc.SelectSingleNode("//bi:item[@name='LIB_1']/@type", lNs).Value)
+        ' an item the server does not know stays untyped and is commented out
+        Assert.Empty(lDoc.SelectNodes("//bi:item[@name='LIB_2']", lNs))
+        Assert.Contains("LIB_2", lDoc.SelectSingleNode("//h:body/comment()", lNs).Value)
+        ' anchor items are neither registered nor typed
+        Dim lLibs As Hashtable = Converter.GetLibraryItems()
+        Assert.Equal(New String() {"LIB_1", "LIB_2"}, lLibs.Keys.Cast(Of String).OrderBy(Function(s) s).ToArray())
+        Assert.Contains("__ANCHORID__1", lDoc.SelectSingleNode("//h:body/comment()[2]", lNs).Value)
+        Assert.True(Converter.ContainsRWI)
+    End Sub
+
+    <Fact>
+    Public Sub ChartItemsGetTheirCustomizingReassembledFromTheBlobLines()
+        Dim lConv As T32T.T32TConverterIn10 = NewConverter(Bisp(
+            "<bi:item type=""CL_RSR_WWW_TEMPLATE_PROPERTIES""><bi:param name=""TEMPLATE_ID"" value=""WADTEST_3X""/></bi:item>" &
+            "<bi:item name=""CHART_1"" type=""CL_RSR_WWW_ITEM_CHART""/>" &
+            "<bi:item name=""CHART_2"" type=""cl_rsr_www_item_chart""><bi:param name=""CHART_CUSTOMIZING"" value=""old""/></bi:item>"))
+        Assert.True(lConv.ExecuteStep(13))
+        Dim lNs As XmlNamespaceManager = Nothing
+        Dim lDoc As XmlDocument = Load(lConv.ConvStep(13).TextOut, lNs)
+
+        ' the blob spans several 255 byte lines; all of it comes back, below the cc element
+        Dim lBlob As New XmlDocument
+        lBlob.Load(IO.Path.Combine(sRepository, "templates", "WADTEST_3X", "blobs", "CHART_1.xml"))
+        Dim lCC As XmlElement = CType(lDoc.SelectSingleNode("//bi:item[@name='CHART_1']/bi:param[@name='CHART_CUSTOMIZING']/cc:SAPChartCustomizing", lNs), XmlElement)
+        Assert.True(lBlob.OuterXml.Length > 255)
+        Assert.Equal(lBlob.DocumentElement.GetAttribute("version"), lCC.GetAttribute("version"))
+        Assert.Equal(lBlob.DocumentElement.InnerXml, lCC.InnerXml.Replace(" xmlns=""""", ""))
+        ' an item that already has a customizing keeps it
+        Assert.Equal("old", lDoc.SelectSingleNode("//bi:item[@name='CHART_2']/bi:param[@name='CHART_CUSTOMIZING']/@value", lNs).Value)
+        Assert.Empty(lDoc.SelectNodes("//bi:item[@name='CHART_2']//cc:SAPChartCustomizing", lNs))
+    End Sub
+
+    <Fact>
+    Public Sub AFailingStepAbortsTheRun()
+        ' an undeclared prefix does not parse, so PARSEJSPDOC aborts and nothing after it runs
+        Dim lConv As T32T.T32TConverterIn10 = NewConverter("<html><body><zz:thing/></body></html>")
+        Assert.Equal(IWADConversion.EnumConversionResult.Aborted, lConv.Convert())
+        Assert.Equal(IWADConversion.EnumState.Aborted, lConv.ConvStep(T32T.T32TConverterIn10.EnumSteps.PARSEJSPDOC).State)
+        Assert.Equal("", lConv.ConvStep(T32T.T32TConverterIn10.EnumSteps.PARSEJSPDOC).TextOut)
+        Assert.Equal(IWADConversion.EnumState.Initial, lConv.ConvStep(T32T.T32TConverterIn10.EnumSteps.READXML).State)
+        Assert.Null(lConv.XDocOut)
+    End Sub
+
+    <Fact>
+    Public Sub WithInfoTracingTheParseStepGoesThroughTheParseDialog()
+        Dim lConv As T32T.T32TConverterIn10 = NewConverter("<bi:bisp xmlns:bi=""" & cBI & """><p>x</bi:bisp>")
+        lConv.TraceSW.Level = TraceLevel.Info
+        Dim lStep As T32T.ConversionStepPARSEJSPDOC = CType(lConv.ConvStep(T32T.T32TConverterIn10.EnumSteps.PARSEJSPDOC), T32T.ConversionStepPARSEJSPDOC)
+        Try
+            ' cancelled (the batch dialog answers Cancel): aborted, no output
+            Assert.False(lConv.ExecuteStep(T32T.T32TConverterIn10.EnumSteps.PARSEJSPDOC))
+            Assert.Equal(IWADConversion.EnumState.Aborted, lStep.State)
+            Assert.Equal("", lStep.TextOut)
+            Assert.Equal("<bi:bisp xmlns:bi=""" & cBI & """><p>x</bi:bisp>", lStep.ocxConversionPane.TextIn)
+
+            ' confirmed: the dialog's text is parsed as the step's output
+            lStep.ocxConversionPane.DialogResult = System.Windows.Forms.DialogResult.OK
+            lConv.TextIN = "<bi:bisp xmlns:bi=""" & cBI & """><p>x</bi:bisp>"
+            Assert.True(lConv.ExecuteStep(T32T.T32TConverterIn10.EnumSteps.PARSEJSPDOC))
+            Assert.Equal(IWADConversion.EnumState.Executed, lStep.State)
+            Dim lNs As XmlNamespaceManager = Nothing
+            Assert.Equal("x", Load(lStep.TextOut, lNs).SelectSingleNode("/bi:bisp/p", lNs).InnerText)
+        Finally
+            If lStep.ocxConversionPane IsNot Nothing Then lStep.ocxConversionPane.Dispose()
+        End Try
+    End Sub
+
+End Class
