@@ -13,6 +13,10 @@
     Friend WithEvents ocxConversionEdit As WADctlConversionEditViewRTF
     Friend WithEvents ocxParseErrors As WADctlConversionParseErrors
     Friend WithEvents pnlButtons As com.sap.bi.et.wad.ui.Forms.Panel
+    Friend WithEvents btnConvert As com.sap.bi.et.wad.ui.Forms.Button
+    Friend WithEvents btnXMLTest As com.sap.bi.et.wad.ui.Forms.Button
+    Friend WithEvents btnCheckDiff As com.sap.bi.et.wad.ui.Forms.Button
+    Friend WithEvents btnRevert As com.sap.bi.et.wad.ui.Forms.Button
     Friend WithEvents btnOK As com.sap.bi.et.wad.ui.Forms.Button
     Friend WithEvents btnCancel As com.sap.bi.et.wad.ui.Forms.Button
 
@@ -21,6 +25,10 @@
         Me.ocxConversionEdit = New WADctlConversionEditViewRTF()
         Me.ocxParseErrors = New WADctlConversionParseErrors()
         Me.pnlButtons = New com.sap.bi.et.wad.ui.Forms.Panel()
+        Me.btnConvert = New com.sap.bi.et.wad.ui.Forms.Button()
+        Me.btnXMLTest = New com.sap.bi.et.wad.ui.Forms.Button()
+        Me.btnCheckDiff = New com.sap.bi.et.wad.ui.Forms.Button()
+        Me.btnRevert = New com.sap.bi.et.wad.ui.Forms.Button()
         Me.btnOK = New com.sap.bi.et.wad.ui.Forms.Button()
         Me.btnCancel = New com.sap.bi.et.wad.ui.Forms.Button()
         Me.pnlButtons.SuspendLayout()
@@ -36,6 +44,34 @@
         Me.ocxParseErrors.Dock = System.Windows.Forms.DockStyle.Bottom
         Me.ocxParseErrors.Name = "ocxParseErrors"
         Me.ocxParseErrors.Size = New System.Drawing.Size(680, 150)
+        '
+        'btnConvert
+        '
+        Me.btnConvert.Location = New System.Drawing.Point(10, 6)
+        Me.btnConvert.Name = "btnConvert"
+        Me.btnConvert.Size = New System.Drawing.Size(100, 24)
+        Me.btnConvert.Text = "Convert to XML"
+        '
+        'btnXMLTest
+        '
+        Me.btnXMLTest.Location = New System.Drawing.Point(115, 6)
+        Me.btnXMLTest.Name = "btnXMLTest"
+        Me.btnXMLTest.Size = New System.Drawing.Size(100, 24)
+        Me.btnXMLTest.Text = "Test the XML"
+        '
+        'btnCheckDiff
+        '
+        Me.btnCheckDiff.Location = New System.Drawing.Point(220, 6)
+        Me.btnCheckDiff.Name = "btnCheckDiff"
+        Me.btnCheckDiff.Size = New System.Drawing.Size(100, 24)
+        Me.btnCheckDiff.Text = "Check && Diff"
+        '
+        'btnRevert
+        '
+        Me.btnRevert.Location = New System.Drawing.Point(325, 6)
+        Me.btnRevert.Name = "btnRevert"
+        Me.btnRevert.Size = New System.Drawing.Size(80, 24)
+        Me.btnRevert.Text = "Revert"
         '
         'btnOK
         '
@@ -56,6 +92,10 @@
         '
         'pnlButtons
         '
+        Me.pnlButtons.Controls.Add(Me.btnConvert)
+        Me.pnlButtons.Controls.Add(Me.btnXMLTest)
+        Me.pnlButtons.Controls.Add(Me.btnCheckDiff)
+        Me.pnlButtons.Controls.Add(Me.btnRevert)
         Me.pnlButtons.Controls.Add(Me.btnOK)
         Me.pnlButtons.Controls.Add(Me.btnCancel)
         Me.pnlButtons.Dock = System.Windows.Forms.DockStyle.Bottom

@@ -49,6 +49,25 @@ Public Class frmConversionParse
     End Sub
 
     ''' <summary>
+    ''' The editor keeps its own buttons hidden; the dialog's buttons run its handlers.
+    ''' </summary>
+    Private Sub btnConvert_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConvert.Click
+        ocxConversionEdit.btnExec_Click(sender, e)
+    End Sub
+
+    Private Sub btnXMLTest_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnXMLTest.Click
+        ocxConversionEdit.btnXMLTest_Click(sender, e)
+    End Sub
+
+    Private Sub btnCheckDiff_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCheckDiff.Click
+        ocxConversionEdit.btnCheckEdits_Click(sender, e)
+    End Sub
+
+    Private Sub btnRevert_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnRevert.Click
+        ocxConversionEdit.btnRevertEdits_Click(sender, e)
+    End Sub
+
+    ''' <summary>
     ''' A text that does not load keeps the dialog open; the editor shows where it fails.
     ''' </summary>
     Private Sub btnOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnOK.Click
