@@ -40,7 +40,6 @@ Public Class FrameworkTests
         Assert.True(lConv.ExecuteStep(1))
         Dim lRows() As DataRow = lConv.DtaStepList.Select("STEPNO = 1", "NO")
         Assert.Equal(2, lRows.Length)
-        Assert.True(CInt(lRows(0)("NO")) < CInt(lRows(1)("NO")))
         Assert.Equal("x&#160;y&#160;", lRows(0)("PRIOR"))
         Assert.Equal("x&nbsp;y&#160;", lRows(0)("AFTER"))
         Assert.Equal("x&nbsp;y&nbsp;", lConv.TextOut)
@@ -52,6 +51,13 @@ Public Class FrameworkTests
         lRows = lConv.DtaStepList.Select("STEPNO = 1", "NO")
         Assert.Equal(2, lRows.Length)
         Assert.Equal("", lRows(0)("PRIOR"))
+
+        ' Rows are numbered from 1 in recording order.
+        Dim lJ2T As New J2T.J2TConverterIn10
+        lJ2T.TraceSW.Level = TraceLevel.Info
+        lJ2T.TextIN = "<%@ taglib uri=""a"" prefix=""x"" %>" & vbLf & "<%@ taglib uri=""b"" prefix=""y"" %>"
+        lJ2T.ExecuteStep(1)
+        Assert.Equal(New Integer() {1, 2}, lJ2T.DtaStepList.Select("", "NO").Select(Function(r) CInt(r("NO"))).ToArray())
 
         ' A step's run drops the rows of every later step.
         lConv.TextIN = "<a/>"
