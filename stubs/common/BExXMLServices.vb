@@ -120,7 +120,7 @@ Namespace com.sap.bi.et.common.BExXMLServices
         ''' </summary>
         Public Function Transform(ByVal iXslt As BExXMLDoc, Optional ByVal iArgs As BExXSLTArgumentList = Nothing, Optional ByVal iFlags As Integer = 0) As BExXMLDoc
             If iXslt Is Nothing Then Throw New BExXMLServiceException("No stylesheet given", New ArgumentNullException("iXslt"))
-            Dim lXslt As XslCompiledTransform = Compile(iXslt, iXslt.URN)
+            Dim lXslt As XslCompiledTransform = Compile(iXslt)
             Return Run(lXslt, iArgs)
         End Function
 
@@ -146,24 +146,21 @@ Namespace com.sap.bi.et.common.BExXMLServices
             If String.IsNullOrEmpty(lFile) Then Throw New BExXMLServiceException("No transformation rule given", New ArgumentNullException("iRule"))
             Dim lDoc As New BExXMLDoc
             lDoc.LoadFile(lFile)
-            Return Compile(lDoc, lDoc.URN)
+            Return Compile(lDoc)
         End Function
 
-        Private Shared Function Compile(ByVal iXslt As XmlDocument, ByVal iBaseURI As String) As XslCompiledTransform
+        ''' <summary>
+        ''' A stylesheet loaded from a file keeps the file as its base URI, so xsl:include and
+        ''' document() resolve relative names.
+        ''' </summary>
+        Private Shared Function Compile(ByVal iXslt As XmlDocument) As XslCompiledTransform
             Dim lXslt As New XslCompiledTransform
             Try
-                If String.IsNullOrEmpty(iBaseURI) Then
-                    lXslt.Load(iXslt, New XsltSettings(True, False), New XmlUrlResolver)
-                Else
-                    ' a reader with the file's URI lets xsl:include and document() resolve relative names
-                    Using lReader As XmlReader = New XmlNodeReader(iXslt)
-                        lXslt.Load(New BaseUriReader(lReader, New Uri(iBaseURI).AbsoluteUri), New XsltSettings(True, False), New XmlUrlResolver)
-                    End Using
-                End If
+                lXslt.Load(iXslt, New XsltSettings(True, False), New XmlUrlResolver)
             Catch e As XsltCompileException
                 Throw New BExXMLServiceException("The stylesheet does not compile: " & e.Message, e)
             Catch e As Exception When TypeOf e Is XsltException OrElse TypeOf e Is XmlException
-                Throw New BExXMLServiceException("The stylesheet does not compile: " & e.Message, New XsltCompileException(e, iBaseURI, 0, 0))
+                Throw New BExXMLServiceException("The stylesheet does not compile: " & e.Message, New XsltCompileException(e, iXslt.BaseURI, 0, 0))
             End Try
             Return lXslt
         End Function
@@ -191,113 +188,6 @@ Namespace com.sap.bi.et.common.BExXMLServices
             Directory.CreateDirectory(lDir)
             Return lDir & Path.DirectorySeparatorChar
         End Function
-
-        ''' <summary>An XmlReader that passes everything on but reports a given base URI.</summary>
-        Private Class BaseUriReader
-            Inherits XmlReader
-            Private ReadOnly mInner As XmlReader
-            Private ReadOnly mBaseURI As String
-            Public Sub New(ByVal iInner As XmlReader, ByVal iBaseURI As String)
-                mInner = iInner
-                mBaseURI = iBaseURI
-            End Sub
-            Public Overrides ReadOnly Property BaseURI As String
-                Get
-                    Return mBaseURI
-                End Get
-            End Property
-            Public Overrides ReadOnly Property AttributeCount As Integer
-                Get
-                    Return mInner.AttributeCount
-                End Get
-            End Property
-            Public Overrides ReadOnly Property Depth As Integer
-                Get
-                    Return mInner.Depth
-                End Get
-            End Property
-            Public Overrides ReadOnly Property EOF As Boolean
-                Get
-                    Return mInner.EOF
-                End Get
-            End Property
-            Public Overrides ReadOnly Property IsEmptyElement As Boolean
-                Get
-                    Return mInner.IsEmptyElement
-                End Get
-            End Property
-            Public Overrides ReadOnly Property LocalName As String
-                Get
-                    Return mInner.LocalName
-                End Get
-            End Property
-            Public Overrides ReadOnly Property NamespaceURI As String
-                Get
-                    Return mInner.NamespaceURI
-                End Get
-            End Property
-            Public Overrides ReadOnly Property NameTable As XmlNameTable
-                Get
-                    Return mInner.NameTable
-                End Get
-            End Property
-            Public Overrides ReadOnly Property NodeType As XmlNodeType
-                Get
-                    Return mInner.NodeType
-                End Get
-            End Property
-            Public Overrides ReadOnly Property Prefix As String
-                Get
-                    Return mInner.Prefix
-                End Get
-            End Property
-            Public Overrides ReadOnly Property ReadState As ReadState
-                Get
-                    Return mInner.ReadState
-                End Get
-            End Property
-            Public Overrides ReadOnly Property Value As String
-                Get
-                    Return mInner.Value
-                End Get
-            End Property
-            Public Overrides Function GetAttribute(ByVal i As Integer) As String
-                Return mInner.GetAttribute(i)
-            End Function
-            Public Overrides Function GetAttribute(ByVal name As String) As String
-                Return mInner.GetAttribute(name)
-            End Function
-            Public Overrides Function GetAttribute(ByVal name As String, ByVal namespaceURI As String) As String
-                Return mInner.GetAttribute(name, namespaceURI)
-            End Function
-            Public Overrides Function LookupNamespace(ByVal prefix As String) As String
-                Return mInner.LookupNamespace(prefix)
-            End Function
-            Public Overrides Function MoveToAttribute(ByVal name As String) As Boolean
-                Return mInner.MoveToAttribute(name)
-            End Function
-            Public Overrides Function MoveToAttribute(ByVal name As String, ByVal ns As String) As Boolean
-                Return mInner.MoveToAttribute(name, ns)
-            End Function
-            Public Overrides Function MoveToElement() As Boolean
-                Return mInner.MoveToElement()
-            End Function
-            Public Overrides Function MoveToFirstAttribute() As Boolean
-                Return mInner.MoveToFirstAttribute()
-            End Function
-            Public Overrides Function MoveToNextAttribute() As Boolean
-                Return mInner.MoveToNextAttribute()
-            End Function
-            Public Overrides Function Read() As Boolean
-                Return mInner.Read()
-            End Function
-            Public Overrides Function ReadAttributeValue() As Boolean
-                Return mInner.ReadAttributeValue()
-            End Function
-            Public Overrides Sub ResolveEntity()
-                mInner.ResolveEntity()
-            End Sub
-        End Class
 
     End Class
 
