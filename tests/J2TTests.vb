@@ -90,6 +90,8 @@ Public Class J2TTests
             "<span ><bi:jspattribute name=""title""><%= b %></bi:jspattribute>" & vbLf &
             "<td  align=""left""><bi:jspattribute style=""noquotes"" name=""width""><%= c %></bi:jspattribute>",
             Run(lConv, 1, 2))
+        ' The step reports its success through the interface too, not only through State.
+        Assert.True(CType(lConv.mSteJSPATTRIBSWRAP, IWADConversionStep).Execute())
     End Sub
 
     <Fact>
@@ -108,6 +110,7 @@ Public Class J2TTests
         ' Each replacement is one row of its step in the log.
         Assert.Equal(1, lConv.DtaStepList.Select("STEPID = 'JSPCOMMENTS'").Length)
         Assert.Equal(5, lConv.DtaStepList.Select("STEPID = 'JSPSCRIPTING'").Length)
+        Assert.True(CType(lConv.mSteJSPSCRIPTINGELEMENTS, IWADConversionStep).Execute())
     End Sub
 
     <Fact>
@@ -121,6 +124,7 @@ Public Class J2TTests
             "<jsp:directive.include file=""head.jsp"" />" & vbLf &
             "<jsp:directive.taglib uri=""bitld"" prefix=""bi""  />",
             Run(lConv, 1, 2, 3, 4))
+        Assert.True(CType(lConv.mSteJSPDIRECTIVES, IWADConversionStep).Execute())
     End Sub
 
     <Fact>

@@ -55,6 +55,7 @@ Namespace J2T
 
             oTextOut = lStep
             oState = IWADConversion.EnumState.Executed
+            lSuccess = True
             Return lSuccess
         End Function
 

@@ -60,9 +60,10 @@ Namespace J2T
             s1 = "<%@\s*taglib\s+(.*)(?=%>)%>"
             s2 = "<jsp:directive.taglib $1 />"
             lTextinStripped = DoRegEx(lTextinStripped, s1, s2)
-            ' Success is reported through State, which is what the converter reads.
+            ' Success is reported through State, which is what the converter reads, and returned.
             oTextOut = lTextinStripped
             oState = IWADConversion.EnumState.Executed
+            Return True
         End Function
 
 

@@ -68,6 +68,7 @@ Namespace J2T
             lTextinStripped = DoRegExScripting(lTextinStripped, s1, "jsp:scriplet")
             oTextOut = lTextinStripped
             oState = IWADConversion.EnumState.Executed
+            Return True
         End Function
 
 
