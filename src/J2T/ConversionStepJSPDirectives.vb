@@ -34,30 +34,31 @@ Namespace J2T
             ' <%@ attribute name="capital" type="java.lang.String"%>
             ' <jsp:directive.tag   description="Atomic Test Tag 3 Line 1 " />
             '<jsp:directive.attribute  name="name"  type="java.lang.String" />
-            Dim s1 As String = "<%@\s*tag\s(.*)(?=%>)%>"
+            Dim s1 As String = "(?s)<%@\s*tag\s(.*?)(?=%>)%>"
             ' The capture keeps the space before %>. For example, <%@ page import="x" %> becomes
-            ' <jsp:directive.page import="x"  /> with two spaces. Without Singleline, "." stops at
-            ' a line break, so a directive spanning lines is left unchanged.
+            ' <jsp:directive.page import="x"  /> with two spaces. With (?s) "." crosses line
+            ' breaks, so a directive may span lines; the lazy capture ends at its own %>, so a
+            ' second directive on the same line stays a directive of its own.
             Dim s2 As String = "<jsp:directive.tag $1 />"
             lTextinStripped = DoRegEx(lTextinStripped, s1, s2)
 
-            s1 = "<%@\s*attribute\s+(.*)(?=%>)%>"
+            s1 = "(?s)<%@\s*attribute\s+(.*?)(?=%>)%>"
             s2 = "<jsp:directive.attribute $1 />"
             lTextinStripped = DoRegEx(lTextinStripped, s1, s2)
 
-            s1 = "<%@\s*variable\s+(.*)(?=%>)%>"
+            s1 = "(?s)<%@\s*variable\s+(.*?)(?=%>)%>"
             s2 = "<jsp:directive.variable $1 />"
             lTextinStripped = DoRegEx(lTextinStripped, s1, s2)
 
-            s1 = "<%@\s*page\s+(.*)(?=%>)%>"
+            s1 = "(?s)<%@\s*page\s+(.*?)(?=%>)%>"
             s2 = "<jsp:directive.page $1 />"
             lTextinStripped = DoRegEx(lTextinStripped, s1, s2)
 
-            s1 = "<%@\s*include\s+(.*)(?=%>)%>"
+            s1 = "(?s)<%@\s*include\s+(.*?)(?=%>)%>"
             s2 = "<jsp:directive.include $1 />"
             lTextinStripped = DoRegEx(lTextinStripped, s1, s2)
 
-            s1 = "<%@\s*taglib\s+(.*)(?=%>)%>"
+            s1 = "(?s)<%@\s*taglib\s+(.*?)(?=%>)%>"
             s2 = "<jsp:directive.taglib $1 />"
             lTextinStripped = DoRegEx(lTextinStripped, s1, s2)
             ' Success is reported through State, which is what the converter reads, and returned.
