@@ -53,8 +53,8 @@ Namespace J2T
         Friend Overrides Function Execute() As Boolean
             ResetList()
 
-            ' Cleared so a rerun starts empty. Add still throws if the page declares the same
-            ' prefix twice, compared without case.
+            ' Cleared so a rerun starts empty. A prefix the page declares twice, compared without
+            ' case, keeps the uri of its last declaration.
             JSPPrefixes.Clear()
 
             Dim lStep As String = oTextIn
@@ -62,12 +62,12 @@ Namespace J2T
             Dim lRegEx As Regex
             'This is the syntax since JSP spec 1.2
             '<%@ taglib uri=”uri” prefix=”string” %>
-            LInpat = "<%@\s*taglib\s+uri=[""']([^""']*)[""']\s+prefix=[""']([^""']*)[""'].*%>"
-            lRegEx = New Regex(LInpat, RegexOptions.IgnoreCase)
+            LInpat = "<%@\s*taglib\s+uri=[""']([^""']*)[""']\s+prefix=[""']([^""']*)[""'].*?%>"
+            lRegEx = New Regex(LInpat, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Dim lMatch As Match
             lMatch = lRegEx.Match(oTextIn)
             While Not (lMatch Is Nothing) AndAlso lMatch.Success
-                JSPPrefixes.Add(lMatch.Groups(2).Value, lMatch.Groups(1).Value)
+                JSPPrefixes(lMatch.Groups(2).Value) = lMatch.Groups(1).Value
                 Dim lLine, lPos As Integer
                 BExTextServices.Index2LinePos(lStep, lMatch.Index, lLine, lPos)
                 RecordStep(oTraceSW, IWADConversionStep.EnumStepState.OK, "Prefix " & lMatch.Groups(2).Value & """  typelib=""" & lMatch.Groups(1).Value & """", lMatch.Index, lLine, lPos, lMatch.Length, oTextIn, oTextIn, lMatch.Value)
@@ -76,11 +76,11 @@ Namespace J2T
 
             'This was the syntax before JSP spec 1.2
             '<%@ prefix=”string” taglib uri=”uri” %>
-            LInpat = "<%@\s*prefix=[""']([^""']*)[""']\s+taglib\s+uri=[""']([^""']*)[""'].*%>"
-            lRegEx = New Regex(LInpat, RegexOptions.IgnoreCase)
+            LInpat = "<%@\s*prefix=[""']([^""']*)[""']\s+taglib\s+uri=[""']([^""']*)[""'].*?%>"
+            lRegEx = New Regex(LInpat, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             lMatch = lRegEx.Match(oTextIn)
             While Not (lMatch Is Nothing) AndAlso lMatch.Success
-                JSPPrefixes.Add(lMatch.Groups(1).Value, lMatch.Groups(2).Value)
+                JSPPrefixes(lMatch.Groups(1).Value) = lMatch.Groups(2).Value
                 Dim lLine, lPos As Integer
                 BExTextServices.Index2LinePos(lStep, lMatch.Index, lLine, lPos)
                 RecordStep(oTraceSW, IWADConversionStep.EnumStepState.OK, "Prefix " & lMatch.Groups(1).Value & """  typelib=""" & lMatch.Groups(2).Value & """", lMatch.Index, lLine, lPos, -1, oTextIn)
