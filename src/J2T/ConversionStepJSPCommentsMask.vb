@@ -30,10 +30,9 @@ Namespace J2T
             Dim lInpat As String
             Dim lReplacePattern As String
 
-            ' Without Singleline, '.' stops at line ends, so only comments on one line match. (.*)
-            ' is greedy, so two comments on one line become a single match from the first opening
-            ' to the last closing.
-            lInpat = "<%--(.*)(?=--%>)--%>"                 '(?=--%>)--%> is a lookahead --%> (comment no matching close tag)
+            ' With (?s) '.' crosses line ends, so a comment may span lines. (.*?) is lazy, so each
+            ' comment ends at its own closing and two comments on one line stay two.
+            lInpat = "(?s)<%--(.*?)(?=--%>)--%>"                 '(?=--%>)--%> is a lookahead --%> (comment no matching close tag)
             lReplacePattern = "<bi:jspcomment content=""HTMLENCODE($1)"" />"
 
             lStep = DoRegExComment(lStep, lInpat, lReplacePattern)
