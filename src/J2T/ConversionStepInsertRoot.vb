@@ -67,7 +67,7 @@ Namespace J2T
             End If
 
             'Make sure to have a detailed message box here
-            Dim lrx = New Regex("<bi:bisp(?=[ \t/>])([^>]*)>")
+            Dim lrx = New Regex("<bi:bisp(?=[\s/>])([^>]*)>")
             lMatch = lrx.Match(lStep)
             Log.Debug.Assert(lMatch.Success, "No information provided", "")
             Dim lAttrStr As String = lMatch.Groups(1).Value
