@@ -77,6 +77,17 @@ Public Class J2TTests
         lConv.TextIN = "<p/>"
         Run(lConv, 1)
         Assert.Equal(0, lConv.mHashJSPPREFIXES.Count)
+
+        ' Two directives on one line, one spanning lines, and a prefix declared twice: the last
+        ' declaration wins.
+        lConv.TextIN = "<%@ taglib uri=""a.tld"" prefix=""a"" %><%@ taglib uri=""b.tld"" prefix=""b"" %>" & vbLf &
+                       "<%@ taglib uri=""m.tld"" prefix=""m""" & vbLf & "%>" & vbLf &
+                       "<%@ taglib uri=""a2.tld"" prefix=""A"" %>"
+        Run(lConv, 1)
+        Assert.Equal(3, lConv.mHashJSPPREFIXES.Count)
+        Assert.Equal("a2.tld", lConv.mHashJSPPREFIXES("a"))
+        Assert.Equal("b.tld", lConv.mHashJSPPREFIXES("b"))
+        Assert.Equal("m.tld", lConv.mHashJSPPREFIXES("m"))
     End Sub
 
     <Fact>
@@ -111,6 +122,13 @@ Public Class J2TTests
         Assert.Equal(1, lConv.DtaStepList.Select("STEPID = 'JSPCOMMENTS'").Length)
         Assert.Equal(5, lConv.DtaStepList.Select("STEPID = 'JSPSCRIPTING'").Length)
         Assert.True(CType(lConv.mSteJSPSCRIPTINGELEMENTS, IWADConversionStep).Execute())
+
+        ' Each comment ends at its own closing, also across lines.
+        lConv.TextIN = "<%-- a --%><p><%-- b --%>" & vbLf & "<%-- c" & vbLf & "d --%>"
+        Assert.Equal(
+            "<bi:jspcomment content="" a "" /><p><bi:jspcomment content="" b "" />" & vbLf &
+            "<bi:jspcomment content="" c" & vbLf & "d "" />",
+            Run(lConv, 1, 2, 3))
     End Sub
 
     <Fact>
@@ -125,6 +143,14 @@ Public Class J2TTests
             "<jsp:directive.taglib uri=""bitld"" prefix=""bi""  />",
             Run(lConv, 1, 2, 3, 4))
         Assert.True(CType(lConv.mSteJSPDIRECTIVES, IWADConversionStep).Execute())
+
+        ' Two directives on one line stay two; a directive may span lines.
+        lConv.TextIN = "<%@ page import=""x"" %><%@ taglib uri=""bitld"" prefix=""bi"" %>" & vbLf &
+                       "<%@ page language=""java""" & vbLf & " contentType=""text/html"" %>"
+        Assert.Equal(
+            "<jsp:directive.page import=""x""  /><jsp:directive.taglib uri=""bitld"" prefix=""bi""  />" & vbLf &
+            "<jsp:directive.page language=""java""" & vbLf & " contentType=""text/html""  />",
+            Run(lConv, 1, 2, 3, 4))
     End Sub
 
     <Fact>
@@ -149,6 +175,11 @@ Public Class J2TTests
         lOut = Run(lConv, 1, 6)
         Assert.Equal(1, System.Text.RegularExpressions.Regex.Matches(lOut, "<bi:bisp").Count)
         Assert.Contains("<bi:bisp xmlns:", lOut)
+
+        ' A line break after the root's name is found as well.
+        lConv.TextIN = "<%@ taglib uri=""bitld"" prefix=""bi"" %>" & vbLf &
+                       "<bi:bisp" & vbLf & " xmlns:bi=""" & cBIURI & """><p/></bi:bisp>"
+        Assert.Contains("<bi:bisp" & vbLf & " xmlns:bi=""" & cBIURI & """ xmlns:jsp=""" & cJSPURI & """><p/>", Run(lConv, 1, 6))
     End Sub
 
     <Fact>
