@@ -88,8 +88,9 @@ Public Class WADOutputFormat
     End Function
     Public Shared Function FilterIndex2OutputFormat(ByVal iInteger As Integer) As WADOutputFormat.EnumFormats
         Dim lFormat As WADOutputFormat.EnumFormats
-        ' An undefined number such as 7 or -1 falls back to BISPUTF8 instead of throwing.
-        If [Enum].IsDefined(GetType(WADOutputFormat.EnumFormats), iInteger) Then
+        ' A number without an entry in the tables, such as 2, 7 or -1, falls back to BISPUTF8
+        ' instead of throwing at the lookup.
+        If iInteger >= 0 AndAlso iInteger < smFileExtensions.Length Then
             lFormat = CType(iInteger, WADOutputFormat.EnumFormats)
         Else
             lFormat = WADOutputFormat.EnumFormats.BISPUTF8
@@ -105,17 +106,19 @@ Public Class WADOutputFormat
     Public Shared Function ConvertToFile(ByVal iEnumFormat As EnumFormats, ByVal iStr As String, ByVal iFullFileName As String) As Boolean
 
         Dim lstro As String
-        ' On a failed conversion no file is opened, so an existing file stays untouched.
+        ' A format without an entry in the tables fails like a failed conversion. On a failed
+        ' conversion no file is opened, so an existing file stays untouched.
+        If iEnumFormat < 0 OrElse iEnumFormat >= smEncoding.Length Then Return (False)
         If Not WADConverterFactory.OutputConvert(GetOutputConverterEnum(iEnumFormat), iStr, lstro) Then
             Return (False)
         End If
 
         Try
             ' Append is False, so an existing file is overwritten.
-            Dim lSw As New System.IO.StreamWriter(iFullFileName, False, smEncoding(iEnumFormat))
-
-            lSw.Write(lstro)
-            lSw.Close()
+            ' Using closes the file also when Write throws, so it is not left locked.
+            Using lSw As New System.IO.StreamWriter(iFullFileName, False, smEncoding(iEnumFormat))
+                lSw.Write(lstro)
+            End Using
         Catch de As System.IO.DirectoryNotFoundException
             BExSBMgr.SetSBMessage(New BExSBMsgFileIOError(iFullFileName, de))
             Return (False)
@@ -153,11 +156,12 @@ Public Class WADOutputFormat
 
     ''' <summary>
     ''' Runs once before first use of the class and replaces the initial value. BISPUTF8 is the
-    ''' default passed to the read and is also used if the read throws.
+    ''' default passed to the read and is also used if the read throws or gives a format without
+    ''' an entry in the tables.
     ''' </summary>
     Shared Sub New()
         Try
-            sDefaultOutputFormat = com.sap.bi.et.common.BExRegistryServices.RegistryGetInt("WAD", "OUTPUTFORMAT", EnumFormats.BISPUTF8)
+            sDefaultOutputFormat = FilterIndex2OutputFormat(com.sap.bi.et.common.BExRegistryServices.RegistryGetInt("WAD", "OUTPUTFORMAT", EnumFormats.BISPUTF8))
         Catch
             sDefaultOutputFormat = EnumFormats.BISPUTF8
         End Try

@@ -90,4 +90,16 @@ Public Class OutputTests
         WADOutputFormat.DefaultOutputFormat = WADOutputFormat.EnumFormats.BISPUTF8
     End Sub
 
+    <Fact>
+    Public Sub FormatsWithoutATableEntryFailOrFallBack()
+        Dim lFile As String = Path.GetTempFileName()
+        Assert.False(WADOutputFormat.ConvertToFile(WADOutputFormat.EnumFormats.HTMLUTF8, "<a/>", lFile))
+        File.Delete(lFile)
+        Assert.Equal(WADOutputFormat.EnumFormats.BISPUTF8, WADOutputFormat.FilterIndex2OutputFormat(2))
+        WADOutputFormat.DefaultOutputFormat = WADOutputFormat.EnumFormats.JSP11UTF8
+        GetType(WADOutputFormat).TypeInitializer.Invoke(Nothing, Nothing)
+        Assert.Equal(WADOutputFormat.EnumFormats.BISPUTF8, WADOutputFormat.DefaultOutputFormat)
+        WADOutputFormat.DefaultOutputFormat = WADOutputFormat.EnumFormats.BISPUTF8
+    End Sub
+
 End Class
