@@ -277,6 +277,8 @@ Public MustInherit Class Converter
         Else
             Log.Debug.Assert(False, "Missing Conversion step", "")
             Log.Push(Log.Level.Errors, "$ Missing Conversion Step!", Nothing)
+            ' A number without a step gives Nothing, as in the converters with their own lookup.
+            Return Nothing
         End If
 
         ' The result is cast to ConversionStep, so every type in oTypes must derive from it.

@@ -155,6 +155,11 @@ Public Class ControlsTests
         Assert.NotEqual(lConv.TextIN, CType(lConv, IWADConversion).TextOut)
         Press(lCtl.btnReset)
         Assert.Equal(lConv.TextIN, CType(lConv, IWADConversion).TextOut)
+
+        ' A converter numbering its steps from 0 gets one row per step as well.
+        Dim lOut As New T2JSP11.T2JSP11ConverterOut10
+        Dim lOutCtl As WADctlConversionVerbose = Host(New WADctlConversionVerbose With {.Converter = lOut})
+        Assert.Equal({0, 1}, lOutCtl.Panel1.Controls.Cast(Of WADctlConversionLineVerbose).Select(Function(iRow) iRow.ConversionStep.StepNO).OrderBy(Function(i) i))
     End Sub
 
     ''' <summary>
