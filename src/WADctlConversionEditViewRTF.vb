@@ -132,8 +132,6 @@ Partial Public Class WADctlConversionEditViewRTF
                 common.BExFileServices.StringToFile(TracDir + "output.xhtml", oParsedString)
             End If
 
-            BExTrace.TrcApp.Level = TraceLevel.Verbose
-
             If BExTrace.TrcApp.TraceVerbose Then
                 Dim xdoTest As New BExXMLDoc
                 Try

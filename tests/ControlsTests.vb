@@ -206,9 +206,10 @@ Public Class ControlsTests
     End Sub
 
     ''' <summary>
-    ''' In the parse dialog, Convert to XML turns the text into the template's indented XML; a
-    ''' text with errors colours the message panel and lists the errors, and picking one moves the
-    ''' caret to its line; Revert restores the text given.
+    ''' In the parse dialog, Convert to XML turns the text into the template's indented XML and
+    ''' leaves the application's trace level as it is; a text with errors colours the message
+    ''' panel and lists the errors, and picking one moves the caret to its line; Revert restores
+    ''' the text given.
     ''' </summary>
     <Fact>
     Public Sub EditorConvertsListsErrorsAndReverts()
@@ -227,7 +228,9 @@ Public Class ControlsTests
             Assert.Equal(Drawing.Color.Coral, lEdit.lblError.BackColor)
 
             lFrm.TextIn = "<html><body><p>x<br></p></body></html>"
+            BExTrace.TrcApp.Level = TraceLevel.Off
             lEdit.btnExec_Click(Nothing, EventArgs.Empty)
+            Assert.Equal(TraceLevel.Off, BExTrace.TrcApp.Level)
             Assert.Equal("No Errors Detected", lEdit.lblError.Text)
             Assert.Equal(lFrm.XDocOut.ToIndentString, lEdit.ocxRTFHTML.Text)
             Assert.Contains("<br />", lEdit.ocxRTFHTML.Text)
