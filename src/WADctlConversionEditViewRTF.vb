@@ -360,7 +360,7 @@ Partial Public Class WADctlConversionEditViewRTF
                 End If
             End If
         Else
-            RaiseEvent IsOK(False)
+            RaiseEvent IsOK(True)
             lblError.Text = WADR3Text.WADText("855", "No Errors Detected")
             pnlBottomMessages.BackColor = System.Drawing.SystemColors.Window
             lblError.BackColor = System.Drawing.SystemColors.Window
@@ -386,6 +386,8 @@ Partial Public Class WADctlConversionEditViewRTF
         Me.lblError.BackColor = System.Drawing.SystemColors.Window
 
         Me.BringToFront()
+
+        Return True
 
     End Function
 
@@ -771,7 +773,7 @@ Partial Public Class WADctlConversionEditViewRTF
             Me.ocxRTFHTML.Refresh()
             System.Windows.Forms.Application.DoEvents()
 
-            Message.MsgBox(" XML Parsing Failed, you may now manually fix the error" + vbCrLf + " Error message: " + ex1.InnerException.Message + "]" + vbCrLf + "  " + vbCrLf, MsgBoxStyle.OkCancel + MsgBoxStyle.AbortRetryIgnore + MsgBoxStyle.DefaultButton2, "Error Report? ")
+            Message.MsgBox(" XML Parsing Failed, you may now manually fix the error" + vbCrLf + " Error message: " + ex1.InnerException.Message + "]" + vbCrLf + "  " + vbCrLf, MsgBoxStyle.OkCancel + MsgBoxStyle.DefaultButton2, "Error Report? ")
 
 
             Me.MoveToLinePos(ex1.Line, ex1.pos)
