@@ -82,7 +82,8 @@ Public Class WADctlConversionParseErrors
                 RaiseEvent GotoLine(New WebTemplate.GotoLineEventArgs(Me, Nothing, exchangevalue, exchangestr))
             End If
         End If
-
+        ' False, like returnValue above, stops the page's own handling; True lets it go on.
+        Return Not ueberspringen
 
     End Function
 
