@@ -90,14 +90,18 @@ Public Class CtlWadConversionShort
         ConverterIn10.TraceSW.Level = TraceLevel.Off
         ' Steps 0 to 30 run in order. After the first failing step, ok stays False and the
         ' remaining steps are skipped, but the loop still finishes.
+        btnEXECParse.Enabled = False
+        btnExit.Enabled = False
         For i = 0 To 30
             If ok Then
                 ok = ok And ConverterIn10.ExecuteStep(i)
             End If
-            ' Lets the form repaint and handle input between steps, so clicks can be processed
-            ' while the conversion is running.
+            ' Lets the form repaint and handle input between steps. Execute and Exit are disabled
+            ' meanwhile, so a click neither restarts the steps nor closes the form under them.
             Application.DoEvents()
         Next
+        btnEXECParse.Enabled = True
+        btnExit.Enabled = True
         ' Runs even after a failure, so the prefixes found by the steps that did run are still
         ' listed.
         FillTagLibDD()
