@@ -7,8 +7,8 @@ Imports com.sap.bi.et.wad.conv.NIY
 
 Namespace NIY
     ''' <summary>
-    ''' A converter with no steps. Both step arrays are empty, and the enum values have no step
-    ''' classes.
+    ''' A converter that is not implemented: its one step, NIY (see NIYConverter10.2.vb), passes
+    ''' the text through, and ExecuteStep returns False, so a run ends Aborted.
     ''' </summary>
     Partial Public Class NIYConverter10
         Inherits Converter
