@@ -155,6 +155,11 @@ Public Class ControlsTests
         Assert.NotEqual(lConv.TextIN, CType(lConv, IWADConversion).TextOut)
         Press(lCtl.btnReset)
         Assert.Equal(lConv.TextIN, CType(lConv, IWADConversion).TextOut)
+
+        ' A converter numbering its steps from 0 gets one row per step as well.
+        Dim lOut As New T2JSP11.T2JSP11ConverterOut10
+        Dim lOutCtl As WADctlConversionVerbose = Host(New WADctlConversionVerbose With {.Converter = lOut})
+        Assert.Equal({0, 1}, lOutCtl.Panel1.Controls.Cast(Of WADctlConversionLineVerbose).Select(Function(iRow) iRow.ConversionStep.StepNO).OrderBy(Function(i) i))
     End Sub
 
     ''' <summary>
@@ -201,9 +206,10 @@ Public Class ControlsTests
     End Sub
 
     ''' <summary>
-    ''' In the parse dialog, Convert to XML turns the text into the template's indented XML; a
-    ''' text with errors colours the message panel and lists the errors, and picking one moves the
-    ''' caret to its line; Revert restores the text given.
+    ''' In the parse dialog, Convert to XML turns the text into the template's indented XML and
+    ''' leaves the application's trace level as it is; a text with errors colours the message
+    ''' panel and lists the errors, and picking one moves the caret to its line; Revert restores
+    ''' the text given.
     ''' </summary>
     <Fact>
     Public Sub EditorConvertsListsErrorsAndReverts()
@@ -222,7 +228,9 @@ Public Class ControlsTests
             Assert.Equal(Drawing.Color.Coral, lEdit.lblError.BackColor)
 
             lFrm.TextIn = "<html><body><p>x<br></p></body></html>"
+            BExTrace.TrcApp.Level = TraceLevel.Off
             lEdit.btnExec_Click(Nothing, EventArgs.Empty)
+            Assert.Equal(TraceLevel.Off, BExTrace.TrcApp.Level)
             Assert.Equal("No Errors Detected", lEdit.lblError.Text)
             Assert.Equal(lFrm.XDocOut.ToIndentString, lEdit.ocxRTFHTML.Text)
             Assert.Contains("<br />", lEdit.ocxRTFHTML.Text)
