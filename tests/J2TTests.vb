@@ -129,6 +129,13 @@ Public Class J2TTests
             "<bi:jspcomment content="" a "" /><p><bi:jspcomment content="" b "" />" & vbLf &
             "<bi:jspcomment content="" c" & vbLf & "d "" />",
             Run(lConv, 1, 2, 3))
+
+        ' Each declaration ends at its own closing; code may span lines.
+        lConv.TextIN = "<%! int a; %><p><%! int b; %>" & vbLf & "<%" & vbLf & "a++;" & vbLf & "%><%=" & vbLf & "a %>"
+        Assert.Equal(
+            "<jsp:declaration content="" int a; "" /><p><jsp:declaration content="" int b; "" />" & vbLf &
+            "<jsp:scriplet content=""a++;" & vbLf & """ /><jsp:expression content=""" & vbLf & "a "" />",
+            Run(lConv, 1, 2, 3, 4, 5))
     End Sub
 
     <Fact>

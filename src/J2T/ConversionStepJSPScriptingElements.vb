@@ -46,13 +46,13 @@ Namespace J2T
             Me.ResetList()
             Dim Result As Boolean 'Is Initialized to false by compiler
             Dim lTextinStripped As String = oTextIn
-            ' Greedy up to the last %> on the line. For example, <%!int a;%> gives the content
+            ' Up to the first %>, also across lines. For example, <%!int a;%> gives the content
             ' "int a;".
-            Dim s1 As String = "<%!(.*(?=%>))%>"
+            Dim s1 As String = "(?s)<%!(.*?(?=%>))%>"
             lTextinStripped = DoRegExScripting(lTextinStripped, s1, "jsp:declaration")
             ' "(.(?!%>))*.?" stops at the first %>. For example, <%=a%>b<%=c%> is handled as two
             ' matches, "a" and "c".
-            s1 = "<%=((.(?!%>))*.?)%>"
+            s1 = "(?s)<%=((.(?!%>))*.?)%>"
             lTextinStripped = DoRegExScripting(lTextinStripped, s1, "jsp:expression")
             ' <%  if ( name!=null) { %>
             'Cannot Not Avoid java code writing Parsing pb like Temlate Test14
@@ -63,8 +63,8 @@ Namespace J2T
             ' <% } %>
             s1 = "<%\s(.*(?=%>))%>"
             ' The whitespace required after <% keeps <%!, <%=, <%@ and <%-- out of this pattern.
-            ' For example, <% if (x) { %> gives the content "if (x) { ".
-            s1 = "<%\s((.(?!%>))*.?)%>"
+            ' For example, <% if (x) { %> gives the content "if (x) { ". Code may span lines.
+            s1 = "(?s)<%\s((.(?!%>))*.?)%>"
             lTextinStripped = DoRegExScripting(lTextinStripped, s1, "jsp:scriplet")
             oTextOut = lTextinStripped
             oState = IWADConversion.EnumState.Executed
