@@ -43,7 +43,7 @@ Namespace T32T
             ' Each replacement puts a quote right after "=", so the pattern stops matching and the
             ' DoRegEx loop ends. A replacement that still matched would be reapplied until the
             ' 100-pass cap.
-            lInpat = "(?i)SAP_BW_TEXT\s*program\s*=\s*([^""]\S*)\s+" 'neither attribute value nor complete URL are embedded in quotes
+            lInpat = "(?i)SAP_BW_TEXT\s*program\s*=\s*([^""\s]\S*)\s+" 'neither attribute value nor complete URL are embedded in quotes
             lRepat = "SAP_BW_TEXT PROGRAM=""$1"" "
             lTxt = Me.DoRegEx(lTxt, lInpat, lRepat)
 
@@ -53,11 +53,13 @@ Namespace T32T
             lRepat = "SAP_BW_TEXT PROGRAM=""$1"" KEY=""$2""/" 'is in quotes, closing to close quote with /
             lTxt = Me.DoRegEx(lTxt, lInpat, lRepat)
 
-            lInpat = "(?i)SAP_BW_TEXT\?program=(\S*)&amp;key=(\S*)"
-            lRepat = "SAP_BW_TEXT?PROGRAM=$1&AMP;KEY=$2"
+            ' The lookahead skips text already in the written form, so the DoRegEx loop ends.
+            lInpat = "(?i)SAP_BW_TEXT\?(?!(?-i:PROGRAM=\S*&amp;KEY=))program=(\S*)&amp;key=(\S*)"
+            lRepat = "SAP_BW_TEXT?PROGRAM=$1&amp;KEY=$2"
             lTxt = Me.DoRegEx(lTxt, lInpat, lRepat)
 
-            lInpat = "(?i)SAP_BW_TEXT\s*program\s*=\s*""(\S*)""\s*key\s*=\s*""(\S*)""\s*/" 'complete URL and attribute values embedded in quotes
+            ' The lookahead skips text already in the written form, so the DoRegEx loop ends.
+            lInpat = "(?i)SAP_BW_TEXT(?!(?-i: PROGRAM=""\S*"" KEY=""\S*""/))\s*program\s*=\s*""(\S*)""\s*key\s*=\s*""(\S*)""\s*/" 'complete URL and attribute values embedded in quotes
             lRepat = "SAP_BW_TEXT PROGRAM=""$1"" KEY=""$2""/"
             lTxt = Me.DoRegEx(lTxt, lInpat, lRepat)
 
@@ -78,6 +80,7 @@ Namespace T32T
             Me.oTextOut = lTxt
 
             Me.oState = IWADConversion.EnumState.Executed
+            _Retval = True
             Return _Retval
         End Function
 
@@ -186,7 +189,7 @@ Namespace T32T
 
             'For the HTML-Elements
             lTxt = lTxt.Replace("<HTML", "<html")
-            lTxt = lTxt.Replace("<HTML/>", "</html>")
+            lTxt = lTxt.Replace("<html/>", "</html>")
             'such errors happen
 
             'Insert Namespace DEclaration in html-tag
@@ -218,6 +221,7 @@ Namespace T32T
             'Ends
             Me.oTextOut = lTxt
             Me.oState = IWADConversion.EnumState.Executed
+            _Retval = True
             Return _Retval
         End Function
 
@@ -272,11 +276,11 @@ Namespace T32T
 
             lDocDef.LoadXml(oTextIn)
             Dim lItemTypesById As New Hashtable
-            lDocDef.SelectNodes("//bi:item", BINamespaceManager.xmlnsmgr) 'Isn't this line obsolete?
+            Dim lItems As Xml.XmlNodeList = lDocDef.SelectNodes("//bi:item", BINamespaceManager.xmlnsmgr)
             Dim lIdAsText As String
             Dim lItemNode As Xml.XmlElement
             Dim lNode As Xml.XmlNode
-            For Each lNode In lDocDef
+            For Each lNode In lItems
                 lItemNode = lNode
                 ' GetAttribute returns an empty string for a missing attribute, so missing and
                 ' empty attributes are treated alike.
@@ -383,7 +387,7 @@ Namespace T32T
 
         Private Sub FindNodeForReformatRecursive(ByRef iNode As Xml.XmlNode)
             If Not iNode.Name Is Nothing Then
-                If iNode.Name = "templateproperties" OrElse iNode.Name = "TEMPLATEPROPERTIES" Then
+                If iNode.LocalName = "templateproperties" OrElse iNode.LocalName = "TEMPLATEPROPERTIES" Then
 
                     If iNode.Prefix = "bi" Then
                         Dim lProvNode As Xml.XmlElement
