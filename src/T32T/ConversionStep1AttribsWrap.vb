@@ -43,15 +43,15 @@ Namespace T32T
             Dim s2 As String = "$1$5>" & "<bi:jspattribute name=""$2""><SAP_BW_URL$3/></bi:jspattribute>"
             lstrippedString = DoRegEx(lstrippedString, s1, s2)
             ' These are the single-quoted and unquoted forms of the same rewrite.
-            lstrippedString = DoRegEx(lstrippedString, "(\s*)([A-Z0-9a-z]+)='<SAP_BW_URL((.(?!>))*.?)%>'(\s*(([^>](?!%>))*))>", "$1$5>" & "<bi:jspattribute name=""$2""><SAP_BW_URL$3/></bi:jspattribute>")
-            lstrippedString = DoRegEx(lstrippedString, "(\s*)([A-Z0-9a-z]+)=<SAP_BW_URL((.(?!>))*.?)%>(\s*(([^>](?!%>))*))>", "$1$5>" & "<bi:jspattribute name=""$2""><SAP_BW_URL$3/></bi:jspattribute>")
+            lstrippedString = DoRegEx(lstrippedString, "(\s*)([A-Z0-9a-z]+)='<SAP_BW_URL((.(?!>))*.?)>'(\s*(([^>](?!%>))*))>", "$1$5>" & "<bi:jspattribute name=""$2""><SAP_BW_URL$3/></bi:jspattribute>")
+            lstrippedString = DoRegEx(lstrippedString, "(\s*)([A-Z0-9a-z]+)=<SAP_BW_URL((.(?!>))*.?)>(\s*(([^>](?!%>))*))>", "$1$5>" & "<bi:jspattribute name=""$2""><SAP_BW_URL$3/></bi:jspattribute>")
             s1 = "(\s*)([A-Z0-9a-z]+)=""<SAP_BW_TEXT((.(?!>))*.?)>""(\s*(([^>](?!%>))*))>"
             s2 = "$1$5>" & "<bi:jspattribute name=""$2""><SAP_BW_TEXT$3/></bi:jspattribute>"
             lstrippedString = DoRegEx(lstrippedString, s1, s2)
             lstrippedString = DoRegEx(lstrippedString, "(\s*)([A-Z0-9a-z]+)='<SAP_BW_TEXT((.(?!>))*.?)>'(\s*(([^>](?!%>))*))>", "$1$5>" & "<bi:jspattribute name=""$2""><SAP_BW_TEXT$3/></bi:jspattribute>")
             lstrippedString = DoRegEx(lstrippedString, "(\s*)([A-Z0-9a-z]+)=<SAP_BW_TEXT((.(?!>))*.?)>(\s*(([^>](?!%>))*))>", "$1$5>" & "<bi:jspattribute name=""$2""><SAP_BW_TEXT$3/></bi:jspattribute>")
             ' A <% %> value keeps its delimiters and is marked style="noquotes".
-            lstrippedString = DoRegEx(lstrippedString, "(\s*)([A-Z0-9a-z]+)=<%((.(?!%>))*.?)%>(\s*(([^>](?!%>))*))>", "$1$4>" & "<bi:jspattribute style=""noquotes"" name=""$2""><%$3%></bi:jspattribute>")
+            lstrippedString = DoRegEx(lstrippedString, "(\s*)([A-Z0-9a-z]+)=<%((.(?!%>))*.?)%>(\s*(([^>](?!%>))*))>", "$1$5>" & "<bi:jspattribute style=""noquotes"" name=""$2""><%$3%></bi:jspattribute>")
             ' <bi:objectList anyother="5"  > --> <bi:objectList>  <bi:jspattribute name="anyother">4</bi:jspattribute> </bi:objectList> 
             ' <A href="swiss.jsp" target="_top" alt="swiss air" > <img src="images/swiss.gif"/> <bi:jspattribute style="noquotes" name="target"><%=host%></bi:jspattribute>
             lstrippedString = lstrippedString.Replace("//></bi:jspattribute", "/></bi:jspattribute")
@@ -59,6 +59,8 @@ Namespace T32T
             ' "//>". The Replace above reduces that to "/>".
             oTextOut = lstrippedString
             oState = IWADConversion.EnumState.Executed
+            Result = True
+            Return Result
         End Function
 
 
