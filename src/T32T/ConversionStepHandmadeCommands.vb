@@ -55,6 +55,7 @@ Namespace T32T
 			oTextOut = xmldoc.ToIndentString
 
 			oState = IWADConversion.EnumState.Executed
+			Return True
 
 		End Function
 		''' <summary>
@@ -98,7 +99,7 @@ Namespace T32T
 
 			' at.Value is the parsed value, so an &amp; written in the template arrives here as a
 			' plain & separator. Parsing starts at "cmd=", and any text before it is ignored.
-			If at.Value.IndexOf("cmd=") > 0 Then
+			If at.Value.IndexOf("cmd=") >= 0 Then
 				Dim iStart As Integer = at.Value.IndexOf("cmd=")
 
 				iAbort = False
@@ -262,9 +263,8 @@ Namespace T32T
 
 			Dim iStart As Integer
 
-			' An immediate "&" means an empty value, and the & is consumed here.
+			' An immediate "&" means an empty value. The & is left for GobbleAmp.
 			If iString.Substring(iPos).StartsWith("&") Then
-				iPos += "&".Length
 				Return ""
 
 			End If
@@ -471,7 +471,6 @@ Namespace T32T
 					Dim lEnc As String = iRepat.Replace("$1", EscapingServices.EncStringUTF7(m.Groups(1).Value))
 					lStep = lStep.Insert(m.Index, lEnc)
 				End If
-				lStep = r.Replace(lStep, iRepat, 1, 0)
 				'record entry
 				RecordEntry(oCount, lPrior, lStep, m, "bi:jspattribute & " & m.Value)
 			End While
