@@ -111,7 +111,7 @@ Namespace t32t
 
 			' The lookahead keeps longer tag names such as bi:bispx from matching. Group 1 is the
 			' attribute text of the first bi:bisp tag and may be empty.
-			Dim Bispreg As New Regex("<bi:bisp(?=[ \t/>])([^>]*)>")
+			Dim Bispreg As New Regex("<bi:bisp(?=[\s/>])([^>]*)>")
 			Dim BispDetail As Match = Bispreg.Match(lStep)
 			Log.Debug.Assert(BispDetail.Success, "No information provided", "")
 
@@ -145,14 +145,12 @@ Namespace t32t
 				'analyse old: old part: [group1]
 				Dim looreg As New Regex(Regex.Escape("xmlns:" & key & "=""") & "([^""]*)""")
 				Dim loomat As Match = looreg.Match(StaticPart)
-				' An existing declaration with another URI is warned about and kept, and no new
+				' An existing declaration is kept, with a warning if its URI differs, and no new
 				' declaration is added for that prefix.
 				If loomat.Success Then
 					If loomat.Groups(1).Value <> lntpc Then
 						Message.MsgBox("Warning, nonmatching Namespace: " & _
 							"Source: " & loomat.Groups(1).Value & " <> " & lntpc, MsgBoxStyle.OkOnly, Nothing)
-					Else
-						StaticPart &= " " & Newpart
 					End If
 
 				Else
@@ -177,6 +175,7 @@ Namespace t32t
 			oTextOut = lStep
 
 			oState = IWADConversion.EnumState.Executed
+			Return True
 		End Function
 
 
