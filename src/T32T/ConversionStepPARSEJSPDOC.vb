@@ -164,7 +164,7 @@ Namespace T32T
 
             oTextOut = sTxt
             oState = IWADConversion.EnumState.Executed
-
+            Return (True)
 
         End Function
 
@@ -229,7 +229,6 @@ Namespace T32T
                     Dim sTmp As String = iRepat.Replace("$1", EscapingServices.EncStringUTF7(mtchx.Groups.Item(1).Value))
                     DoRegExEnc = DoRegExEnc.Insert(mtchx.Index, sTmp)
                 End If
-                DoRegExEnc = rgx.Replace(DoRegExEnc, iRepat, 1, 0)
 
                 RecordEntry(oCount, lold, DoRegExEnc, mtchx, "bi:jspattribute & " & mtchx.Value)
             Loop
