@@ -275,4 +275,67 @@ Public Class T32TTests
         End Try
     End Sub
 
+    ' ---- the main steps (masking, namespaces, base types, folding) and the markup steps ----
+
+    <Fact>
+    Public Sub MainStepsKeepTheMarkupWellFormedAndFindTheirNodes()
+        ' a text URL keeps its escaped ampersand as a defined entity
+        Assert.Equal("<a href=""x/SAP_BW_TEXT?PROGRAM=P&amp;KEY=K"">t</a>",
+            RunStep(1, "<a href=""x/SAP_BW_TEXT?program=P&amp;key=K"">t</a>"))
+        ' a quoted program with spaces around "=" is quoted once
+        Assert.Equal("<td>[SAP_BW_TEXT:_x0020_PROGRAM_x003D__x0022_Q_x0022__x0020_KEY_x003D__x0022_L_x0022__x002F_:SAP_BW_TEXT]</td>",
+            RunStep(1, "<td><SAP_BW_TEXT program = ""Q"" key=""L""/></td>"))
+        ' an uppercase, self-closed html end tag becomes the closing tag
+        Assert.Equal("<html xmlns=""" & cH & """ ><body>x</body></html>", RunStep(4, "<HTML><body>x</body><HTML/>"))
+        ' a comment before the root is passed over
+        Assert.Contains("<bi:item item_id=""X""", RunStep(9, "<!-- c -->" & Bisp("<bi:item item_id=""X""/>")))
+        ' template properties in upper case are found by the search through the template
+        Dim lNs As XmlNamespaceManager = Nothing
+        Dim lDoc As XmlDocument = Load(RunStep(10, Bisp("<bi:TEMPLATEPROPERTIES><bi:param name=""MYPARAM_4"" value=""M""/></bi:TEMPLATEPROPERTIES>")), lNs)
+        Assert.NotNull(lDoc.SelectSingleNode("//bi:TEMPLATEPROPERTIES/bi:param[@name='MYPARAM_LIST']/bi:param[@name='MYPARAM'][@index='4']", lNs))
+        Assert.Equal(1, lDoc.SelectNodes("//bi:param[@name='MYPARAM']", lNs).Count)
+    End Sub
+
+    <Fact>
+    Public Sub AttributeWrapMovesScriptAndUrlValuesAndKeepsTheOtherAttributes()
+        Assert.Equal("<a  target=""t""><bi:jspattribute style=""noquotes"" name=""href""><%=x%></bi:jspattribute>r</a>",
+            RunStep(3, "<a href=<%=x%> target=""t"">r</a>"))
+        Assert.Equal("<a  target=""t""><bi:jspattribute name=""href""><SAP_BW_URL CMD=R/></bi:jspattribute>r</a>",
+            RunStep(3, "<a href='<SAP_BW_URL CMD=R>' target=""t"">r</a>"))
+        Assert.Equal("<a  target=""t""><bi:jspattribute name=""href""><SAP_BW_URL CMD=R/></bi:jspattribute>r</a>",
+            RunStep(3, "<a href=<SAP_BW_URL CMD=R> target=""t"">r</a>"))
+    End Sub
+
+    <Fact>
+    Public Sub HandmadeCommandsStartingTheValueOrWithEmptyValuesAreConverted()
+        Dim lNs As XmlNamespaceManager = Nothing
+        Dim lDoc As XmlDocument = Load(RunStep(11, Bisp("<a href=""cmd=ldoc&amp;x=&amp;y=2"">c</a>")), lNs)
+        Dim lCmd As XmlElement = CType(lDoc.SelectSingleNode("//h:a/bi:attribute[@name='href']/bi:command", lNs), XmlElement)
+        Assert.Equal("LDOC", lCmd.GetAttribute("type"))
+        Assert.Equal("", lCmd.SelectSingleNode("bi:param[@name='X']/@value", lNs).Value)
+        Assert.Equal("2", lCmd.SelectSingleNode("bi:param[@name='Y']/@value", lNs).Value)
+    End Sub
+
+    <Fact>
+    Public Sub InsertRootDeclaresEachPrefixOnceOnAnExistingRoot()
+        Dim lNs As XmlNamespaceManager = Nothing
+        ' bi already declared with the same URI
+        Dim lRoot As XmlElement = Load(RunStep(5, Bisp("<p>x</p>")), lNs).DocumentElement
+        Assert.Equal("http://java.sun.com/JSP/Page", lRoot.GetAttribute("xmlns:jsp"))
+        ' attributes begin on the next line
+        lRoot = Load(RunStep(5, "<bi:bisp" & vbLf & " xmlns=""" & cH & """><p>x</p></bi:bisp>"), lNs).DocumentElement
+        Assert.Equal("bi:bisp", lRoot.Name)
+        Assert.Equal(cBI, lRoot.GetAttribute("xmlns:bi"))
+    End Sub
+
+    <Fact>
+    Public Sub StepsReportASuccessfulRunAsSuccess()
+        For Each lNo As Integer In New Integer() {2, 3, 5, 11}
+            Dim lStep As IWADConversionStep = NewConverter("").ConvStep(lNo)
+            lStep.TextIN = Bisp("<img src=""/sap/bw/mime/a.gif""/>")
+            Assert.True(lStep.Execute(), "step " & lNo)
+            Assert.Equal(IWADConversion.EnumState.Executed, lStep.State)
+        Next
+    End Sub
+
 End Class
