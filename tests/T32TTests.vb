@@ -326,6 +326,9 @@ Public Class T32TTests
         lRoot = Load(RunStep(5, "<bi:bisp" & vbLf & " xmlns=""" & cH & """><p>x</p></bi:bisp>"), lNs).DocumentElement
         Assert.Equal("bi:bisp", lRoot.Name)
         Assert.Equal(cBI, lRoot.GetAttribute("xmlns:bi"))
+        ' a bare root is not wrapped again
+        lRoot = Load(RunStep(5, "<bi:bisp><p>x</p></bi:bisp>"), lNs).DocumentElement
+        Assert.Equal("p", lRoot.FirstChild.LocalName)
     End Sub
 
     <Fact>

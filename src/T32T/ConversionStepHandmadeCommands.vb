@@ -471,6 +471,7 @@ Namespace T32T
 					Dim lEnc As String = iRepat.Replace("$1", EscapingServices.EncStringUTF7(m.Groups(1).Value))
 					lStep = lStep.Insert(m.Index, lEnc)
 				End If
+				lStep = r.Replace(lStep, iRepat, 1, 0)
 				'record entry
 				RecordEntry(oCount, lPrior, lStep, m, "bi:jspattribute & " & m.Value)
 			End While

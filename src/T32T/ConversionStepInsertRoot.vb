@@ -96,9 +96,9 @@ Namespace t32t
 			End If
 
 
-			' The whole text is wrapped only when no bi:bisp start tag with attributes exists. The
+			' The whole text is wrapped only when no bi:bisp start tag exists. The
 			' wrapper carries the HTML 4.0 default namespace.
-			Dim supreg As New Regex("<bi:bisp\s([^>]*)>")
+			Dim supreg As New Regex("<bi:bisp(?=[\s/>])([^>]*)>")
 			If Not supreg.Match(lStep).Success Then
 				lPrior = lStep
 				lStep = "<bi:bisp xmlns=""http://www.w3.org/TR/REC-html40"">" & vbCrLf & lStep & vbCrLf & _

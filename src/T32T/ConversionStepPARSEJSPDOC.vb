@@ -229,6 +229,7 @@ Namespace T32T
                     Dim sTmp As String = iRepat.Replace("$1", EscapingServices.EncStringUTF7(mtchx.Groups.Item(1).Value))
                     DoRegExEnc = DoRegExEnc.Insert(mtchx.Index, sTmp)
                 End If
+                DoRegExEnc = rgx.Replace(DoRegExEnc, iRepat, 1, 0)
 
                 RecordEntry(oCount, lold, DoRegExEnc, mtchx, "bi:jspattribute & " & mtchx.Value)
             Loop
