@@ -181,9 +181,9 @@ Friend Class ConversionStepMIGTRANSFORM1
                     Log.Debug.Exception("Executing Migration Transformation " & i.ToString & " failed ", e)
                     Dim strMIGXSLFile As String = BExFileServices.GetTempFileNameFN
                     BExFileServices.StringToFileFN(strMIGXSLFile, lXmlStyleSheet.OuterXml)
-                    MsgBox("Migration Transformation is flawed, this is very likely an SAP Error, Please check the respective MIG entries in RSZWMDITEMDATA" & vbNewLine & _
-                           " The erronous XSL transformation is in " & strMIGXSLFile & vbNewLine & _
-                           " The Error is " & e.Message & "-" & e.InnerException.Message)
+                    Message.MsgBox("Migration Transformation is flawed, this is very likely an SAP Error, Please check the respective MIG entries in RSZWMDITEMDATA" & vbNewLine & _
+                                   " The erronous XSL transformation is in " & strMIGXSLFile & vbNewLine & _
+                                   " The Error is " & e.Message & "-" & e.InnerException.Message)
                     Log.Trace.Fail("XSLT-Transformation Erronous ", "")
                 Else
                     Log.Push(Log.Level.Errors, "Migration XSLT:" & lXmlStyleSheet.OuterXml)
@@ -594,13 +594,13 @@ Friend Class ConversionStepMIGTRANSFORM1
                             If lStrInvalidString.EndsWith(">") Then
                                 ' the last character is > its most probable, that "</SAPChartCustomizing>" was not in this string, therefor the element is omitted
 
-                                MsgBox(WADR3Text.WADText("580", "The Chart Customizing for Chart Item '&1' is invalid.", lChartitem.GetAttribute("name")) & " " & WADR3Text.WADText("581", "It will not be part of the migrated Template. ") & " " & WADR3Text.WADText("582", "Please adjust, then try to migrate the Template again."), MsgBoxStyle.Critical)
+                                Message.MsgBox(WADR3Text.WADText("580", "The Chart Customizing for Chart Item '&1' is invalid.", lChartitem.GetAttribute("name")) & " " & WADR3Text.WADText("581", "It will not be part of the migrated Template. ") & " " & WADR3Text.WADText("582", "Please adjust, then try to migrate the Template again."), MsgBoxStyle.Critical)
                                 lBlnParseerror = False
                             Else
                                 'cut of unneccesary trailing characters
                                 Dim lIntIndex2 As Integer = lStrInvalidString.IndexOf("</SAPChartCustomizing>")
                                 If lIntIndex2 = -1 Then
-                                    MsgBox(WADR3Text.WADText("580", "The Chart Customizing for Chart Item '&1' is invalid.", lChartitem.GetAttribute("name")) & " " & WADR3Text.WADText("581", "It will not be part of the migrated Template. ") & " " & WADR3Text.WADText("582", "Please adjust, then try to migrate the Template again."), MsgBoxStyle.Critical)
+                                    Message.MsgBox(WADR3Text.WADText("580", "The Chart Customizing for Chart Item '&1' is invalid.", lChartitem.GetAttribute("name")) & " " & WADR3Text.WADText("581", "It will not be part of the migrated Template. ") & " " & WADR3Text.WADText("582", "Please adjust, then try to migrate the Template again."), MsgBoxStyle.Critical)
                                     lBlnParseerror = False
                                 Else
                                     ' Keeps the text up to and including "</SAPChartCustomizing>"
@@ -613,7 +613,7 @@ Friend Class ConversionStepMIGTRANSFORM1
                                     Try
                                         lDomDocForchartcustomizing.LoadXml(lSubstring)
                                     Catch e2 As Exception
-                                        MsgBox(WADR3Text.WADText("580", "The Chart Customizing for Chart Item '&1' is invalid.", lChartitem.GetAttribute("name")) & " " & WADR3Text.WADText("581", "It will not be part of the migrated Template. ") & " " & WADR3Text.WADText("582", "Please adjust, then try to migrate the Template again."), MsgBoxStyle.Critical)
+                                        Message.MsgBox(WADR3Text.WADText("580", "The Chart Customizing for Chart Item '&1' is invalid.", lChartitem.GetAttribute("name")) & " " & WADR3Text.WADText("581", "It will not be part of the migrated Template. ") & " " & WADR3Text.WADText("582", "Please adjust, then try to migrate the Template again."), MsgBoxStyle.Critical)
 
                                         lBlnParseerror = False
                                     End Try
