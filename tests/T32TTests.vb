@@ -275,4 +275,46 @@ Public Class T32TTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ChartCustomizingAfterLeadingZeroBytesIsTakenWhole()
+        ' a stored template whose only blob begins with zero bytes
+        Dim lRepository As String = IO.Path.Combine(IO.Path.GetTempPath(), "wadconv_t32t_" & Guid.NewGuid.ToString("N"))
+        Dim lBlobs As String = IO.Path.Combine(lRepository, "templates", "ZEROS_3X", "blobs")
+        IO.Directory.CreateDirectory(lBlobs)
+        Dim lXml As String = "<SAPChartCustomizing version=""1.1""><GlobalSettings><ChartType>Lines</ChartType></GlobalSettings></SAPChartCustomizing>"
+        IO.File.WriteAllBytes(IO.Path.Combine(lBlobs, "CHART_Z.xml"), New Byte() {0, 0, 0}.Concat(System.Text.Encoding.UTF8.GetBytes(lXml)).ToArray())
+        Environment.SetEnvironmentVariable("WAD_SERVER_REPOSITORY", lRepository)
+        Try
+            Dim lConv As T32T.T32TConverterIn10 = NewConverter(Bisp(
+                "<bi:item type=""CL_RSR_WWW_TEMPLATE_PROPERTIES""><bi:param name=""TEMPLATE_ID"" value=""ZEROS_3X""/></bi:item>" &
+                "<bi:item name=""CHART_Z"" type=""CL_RSR_WWW_ITEM_CHART""/>"))
+            Assert.True(lConv.ExecuteStep(13))
+            Dim lNs As XmlNamespaceManager = Nothing
+            Dim lDoc As XmlDocument = Load(lConv.ConvStep(13).TextOut, lNs)
+            Dim lCC As XmlElement = CType(lDoc.SelectSingleNode("//bi:item[@name='CHART_Z']/bi:param[@name='CHART_CUSTOMIZING']/cc:SAPChartCustomizing", lNs), XmlElement)
+            Assert.NotNull(lCC)
+            Assert.Equal("Lines", lCC.SelectSingleNode("GlobalSettings/ChartType").InnerText)
+        Finally
+            Environment.SetEnvironmentVariable("WAD_SERVER_REPOSITORY", sRepository)
+            IO.Directory.Delete(lRepository, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SecondMigrationStepKeepsScriptCodeAndAnchorParams()
+        Dim lNs As XmlNamespaceManager = Nothing
+        Dim lDoc As XmlDocument = Load(RunStep(14, Bisp(
+            "<script>&lt;!-- a --&gt;x();&lt;!-- b --&gt;</script>" &
+            "<bi:item name=""T1"" type=""CL_RSR_WWW_ITEM_GRID""/>" &
+            "<a><bi:command type=""SET_ITEM_PARAMETERS""><bi:param name=""ANCHORID"" value=""X1""/><bi:param name=""TARGET_ITEM_REF"" value=""T1""/></bi:command></a>" &
+            "<bi:item name=""__ANCHORID__X1"" type=""CL_RSR_WWW_ITEM_GRID""><!-- note --><bi:param name=""BLOCK_SIZE"" value=""10""/></bi:item>")), lNs)
+
+        ' the code between the comments stays; only the last closing marker becomes the script comment's end
+        Dim lScript As String = lDoc.SelectSingleNode("//bi:item[@name='MIGRATED_JAVASCRIPT_ITEM']/bi:param[@name='SCRIPT']/@value", lNs).Value
+        Assert.Contains("<!--/* a --&gt;x();&lt;!-- b */-->", lScript)
+        ' an anchor item's param goes to its command even when a comment stands beside it
+        Assert.NotNull(lDoc.SelectSingleNode("//h:a/bi:command/bi:cmd_item_parameters[@type='CL_RSR_WWW_ITEM_GRID']/bi:param[@name='BLOCK_SIZE'][@value='10']", lNs))
+        Assert.Empty(lDoc.SelectNodes("//bi:item[@name='__ANCHORID__X1']", lNs))
+    End Sub
+
 End Class

@@ -544,7 +544,7 @@ Friend Class ConversionStepMIGTRANSFORM1
                         ' identifiers ignore case. Here it counts the leading zero bytes of one
                         ' blob.
                         For Each dd As Byte In lByteData
-                            If Not dd.Equals(0) Then
+                            If Not dd = 0 Then
 
                                 Exit For
                             Else
@@ -552,7 +552,7 @@ Friend Class ConversionStepMIGTRANSFORM1
                             End If
                         Next
                         If Not lIntOffset = 0 Then
-                            Dim lOtherBytearray(lIntBlobSize - lIntOffset - 1) As Byte
+                            Dim lOtherBytearray(lByteData.Length - lIntOffset - 1) As Byte
                             Dim lInte As Integer = 0
                             Do Until lIntOffset >= lByteData.Length
                                 lOtherBytearray(lInte) = lByteData(lIntOffset)
