@@ -305,6 +305,7 @@ Public Class T32TTests
         Dim lNs As XmlNamespaceManager = Nothing
         Dim lDoc As XmlDocument = Load(RunStep(14, Bisp(
             "<script>&lt;!-- a --&gt;x();&lt;!-- b --&gt;</script>" &
+            "<script>" & vbLf & "&lt;!--" & vbLf & "i--;" & vbLf & "//--&gt;</script>" &
             "<bi:item name=""T1"" type=""CL_RSR_WWW_ITEM_GRID""/>" &
             "<a><bi:command type=""SET_ITEM_PARAMETERS""><bi:param name=""ANCHORID"" value=""X1""/><bi:param name=""TARGET_ITEM_REF"" value=""T1""/></bi:command></a>" &
             "<bi:item name=""__ANCHORID__X1"" type=""CL_RSR_WWW_ITEM_GRID""><!-- note --><bi:param name=""BLOCK_SIZE"" value=""10""/></bi:item>")), lNs)
@@ -312,6 +313,8 @@ Public Class T32TTests
         ' the code between the comments stays; only the last closing marker becomes the script comment's end
         Dim lScript As String = lDoc.SelectSingleNode("//bi:item[@name='MIGRATED_JAVASCRIPT_ITEM']/bi:param[@name='SCRIPT']/@value", lNs).Value
         Assert.Contains("<!--/* a --&gt;x();&lt;!-- b */-->", lScript)
+        ' a script that holds "--" is taken as well
+        Assert.Contains("i--;" & vbLf & "//*/-->", lScript)
         ' an anchor item's param goes to its command even when a comment stands beside it
         Assert.NotNull(lDoc.SelectSingleNode("//h:a/bi:command/bi:cmd_item_parameters[@type='CL_RSR_WWW_ITEM_GRID']/bi:param[@name='BLOCK_SIZE'][@value='10']", lNs))
         Assert.Empty(lDoc.SelectNodes("//bi:item[@name='__ANCHORID__X1']", lNs))

@@ -430,9 +430,9 @@ Namespace T32T
                         ' CONVERSIONTOOL-171
                         lStringValue = Me.AdaptCommentsIfNecessary(lStringValue)
 
-                        ' The comment's OuterXml, markers included, becomes plain text inside an
-                        ' attribute value, not a real comment node.
-                        lStringValue = iRootElement.OwnerDocument.CreateComment(lStringValue).OuterXml
+                        ' The text in comment markers becomes plain text inside an attribute value,
+                        ' not a real comment node, so it may itself hold "--".
+                        lStringValue = "<!--" & lStringValue & "-->"
                     Else
                         ' take all inner xml of the detected nodes and put them as comments into bi:item type script
                         lStringValue = lXmlElement.InnerXml
@@ -440,7 +440,7 @@ Namespace T32T
                         ' CONVERSIONTOOL-171
                         lStringValue = Me.AdaptCommentsIfNecessary(lStringValue)
 
-                        lStringValue = iRootElement.OwnerDocument.CreateComment(lStringValue).OuterXml
+                        lStringValue = "<!--" & lStringValue & "-->"
                     End If
 
                     'Add the script
@@ -504,7 +504,7 @@ Namespace T32T
                 result = "/*" & result.Substring(7)
             End If
             If result.EndsWith("--&gt;") Then
-                Dim lindex As Int32 = result.IndexOf("--&gt;")
+                Dim lindex As Int32 = result.LastIndexOf("--&gt;")
                 result = result.Substring(0, lindex) & "*/"
             End If
 
@@ -670,11 +670,10 @@ Namespace T32T
                     For Each lXmllist_Ele As System.Xml.XmlElement In ltList_loop
                         Dim lNodeList_I As System.Xml.XmlNodeList = lXmllist_Ele.ChildNodes
                         Dim ltMoveList As New ArrayList
-                        ' Every child of an anchor item must be an element, because the typed For
-                        ' Each casts each child and throws InvalidCastException on a text or
-                        ' comment node. The children are listed first because moving them changes
-                        ' ChildNodes.
-                        For Each lXmlobj As System.Xml.XmlElement In lNodeList_I
+                        ' Only element children are moved; text and comment nodes stay in the anchor
+                        ' item and go with it. The children are listed first because moving them
+                        ' changes ChildNodes.
+                        For Each lXmlobj As System.Xml.XmlNode In lNodeList_I
                             ltMoveList.Add(lXmlobj)
                         Next
                         For Each lXmlnd In ltMoveList
