@@ -127,8 +127,8 @@ Friend Class ConversionStepMIGTRANSFORM1
         ' Enrich Items containing chart customizing information with template definitions (new format for rendering) 
         lXmlElement = lXMLPageDoc.DocumentElement
         ' This runs before FindAndRememberLibraryItems, so its TEMPLATE_ID is the one passed to
-        ' loadTemplate. loadTemplate loads only on its first call, and later calls reuse these
-        ' tables.
+        ' loadTemplate. loadTemplate loads only until the server has answered once, and later calls
+        ' reuse these tables.
         EnrichItemsWithChartCustomizingIfNecessary(lXmlElement)
 
         lXmlElement = lXMLPageDoc.DocumentElement
@@ -384,8 +384,8 @@ Friend Class ConversionStepMIGTRANSFORM1
 
     Private Sub loadTemplate(ByVal iTemplateName As String)
 
-        ' The template name is used only on the first call. Later calls with another name return
-        ' the cached tables of the first template.
+        ' The template name is used only up to the first call that the server answers. Later calls
+        ' with another name return the cached tables of that template.
         If Not pLoaded Then 'do that only once
             appl.State.ServerCall("RZX2.RZX2_TEMPLATE_GET")
             Dim lNProv As Integer
@@ -414,12 +414,14 @@ Friend Class ConversionStepMIGTRANSFORM1
             lparm.TMPLID = iTemplateName
             litparams.Add(lparm)
 
-            ' Server errors are logged and not rethrown. Whatever the tables hold is stored and
-            ' pLoaded is set, so the call is never repeated.
+            ' Server errors are logged and not rethrown. Whatever the tables hold is stored, but
+            ' pLoaded is set only when the call returned, so a call that threw is made again.
+            Dim lBlnCalled As Boolean = False
             Try
                 CommunicationFactory.RZX2.RZX2_TEMPLATE_GET(lNProv, lStrmessage, _
                                                             litparams, lttemplate, ltblobdata, ltblobinfo, _
                                                             ltitem, ltitemattr, ltitemblobdata, ltitemblobinfo, letparams)
+                lBlnCalled = True
             Catch ex As Exception
                 Log.Debug.Exception(ex)
             End Try
@@ -435,7 +437,7 @@ Friend Class ConversionStepMIGTRANSFORM1
             ptitemblobdata = ltitemblobdata
             ptitemblobinfo = ltitemblobinfo
             petparams = letparams
-            pLoaded = True
+            pLoaded = lBlnCalled
         End If 'load once
     End Sub
 
@@ -571,9 +573,9 @@ Friend Class ConversionStepMIGTRANSFORM1
                     Dim LXDOHashtable As New System.Collections.Hashtable
                     For Each lChartitem As System.Xml.XmlElement In lChartitems
                         Dim ItemNameOfChartCustomizing As String = CType(lChartitem, System.Xml.XmlElement).GetAttribute("name")
-                        ' If no BLOBID equals the item name, lIntIndex stays 0, so the first
-                        ' blob's string is used for this item.
-                        Dim lIntIndex As Integer = 0
+                        ' If no BLOBID equals the item name, lIntIndex stays -1 and the item gets
+                        ' no chart customizing.
+                        Dim lIntIndex As Integer = -1
                         For Each lRSZW_BLOBINFO In ptblobinfo
                             If ItemNameOfChartCustomizing.Equals(lRSZW_BLOBINFO.BLOBID) Then
 
@@ -582,6 +584,7 @@ Friend Class ConversionStepMIGTRANSFORM1
                                 Exit For
                             End If
                         Next
+                        If lIntIndex = -1 Then Continue For
                         Dim lDomDocForchartcustomizing As New XmlDocument()
                         Dim lBlnParseerror As Boolean = True
                         Try
@@ -627,25 +630,24 @@ Friend Class ConversionStepMIGTRANSFORM1
                             ' same name raise an ArgumentException here.
                             LXDOHashtable.Add(ItemNameOfChartCustomizing, lDomDocForchartcustomizing.DocumentElement)
                         Else
-                            ' The first chart customizing that cannot be parsed ends the whole
-                            ' enrichment. Chart items parsed before it get no CHART_CUSTOMIZING
-                            ' either, because the hashtable is discarded.
-                            Return
+                            ' A chart customizing that cannot be parsed is left out, so only its
+                            ' own item gets no CHART_CUSTOMIZING.
+                            Continue For
                         End If
                     Next
                     ' place the parsed blob info to right pos
                     For Each lChartitem As System.Xml.XmlElement In lChartitems
                         Dim ItemNameOfChartCustomizing As String = CType(lChartitem, System.Xml.XmlElement).GetAttribute("name")
 
-                        ' Every chart item has an entry by now, because any parse failure returned
-                        ' before this loop.
+                        ' Chart items without a blob or with an unparsable one have no entry and
+                        ' are skipped.
                         Dim lchartCustomizing As System.Xml.XmlElement = CType(LXDOHashtable(ItemNameOfChartCustomizing), System.Xml.XmlElement)
 
                         ' An item that already has a CHART_CUSTOMIZING parameter is reported and
                         ' left unchanged.
                         If Not lChartitem.SelectSingleNode("./bi:param[@name=""CHART_CUSTOMIZING""]", BINamespaceManager.xmlnsmgr) Is Nothing Then
                             Log.Debug.Fail("there was a chart customizing node in the 3.x format????")
-                        Else
+                        ElseIf Not lchartCustomizing Is Nothing Then
                             Dim lXMLElementfo As System.Xml.XmlElement = CType(lChartitem.OwnerDocument.CreateElement("bi", "param", "http://xml.sap.com/2005/01/bi/wad/bisp"), System.Xml.XmlElement)
 
                             lXMLElementfo.SetAttribute("name", "CHART_CUSTOMIZING")
