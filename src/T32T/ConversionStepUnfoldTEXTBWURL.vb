@@ -197,9 +197,8 @@ Namespace T32T
                         lNextFilterCommand = lParentElement.SelectSingleNode("../bi:command[@type=""SET_DATAPROVIDER_PROPERTIES""]", BINamespaceManager.xmlnsmgr)
                     End If
                     If lNextFilterCommand Is Nothing Then
-                        ' Leaves the method at the first command without such a sibling; commands
-                        ' after it in document order are not examined.
-                        Return 'exit
+                        ' A command without such a sibling is kept; the next one is examined.
+                        Continue For
                     End If
 
                     ' we have a next Filter command lets check the parameter count
@@ -562,7 +561,7 @@ Namespace T32T
 
         ''' <summary>
         ''' Builds an unattached element in the same document, with the same qualified name,
-        ''' namespace and attributes.
+        ''' namespace and attributes, and copies of its element children.
         ''' </summary>
         Private Function CloneXmlElementDeep(ByRef iToCloneXmlElement As System.Xml.XmlElement) As System.Xml.XmlElement
             Dim lClonedCommandParamElem As System.Xml.XmlElement
@@ -586,7 +585,7 @@ Namespace T32T
             Dim lTempChildNode As System.Xml.XmlNode
             For Each lTempChildNode In lChildNodeList
                 If TypeOf lTempChildNode Is System.Xml.XmlElement Then
-                    CloneXmlElementDeep(CType(lTempChildNode, System.Xml.XmlElement))
+                    lClonedCommandParamElem.AppendChild(CloneXmlElementDeep(CType(lTempChildNode, System.Xml.XmlElement)))
                 End If
             Next
             Return lClonedCommandParamElem
@@ -960,10 +959,11 @@ LookForCommandParam:
             ' command
             Dim lItemList As New ArrayList
             Dim lParamNode As System.Xml.XmlNode
-            Dim lItemName As String
+            Dim lItemName As String = String.Empty
 
-            ' The ITEM parameter name must match exactly in case.
-            lParamNode = iCommandXmlElement.SelectSingleNode("./bi:param[@name=""ITEM""]", WADConst.BINamespaceManager.xmlnsmgr)
+            ' The ITEM parameter name matches in any case, as EnrichEmptyCommandInternal reads it.
+            ' Without one, the name stays empty.
+            lParamNode = iCommandXmlElement.SelectSingleNode("./bi:param[translate(@name,""item"",""ITEM"")=""ITEM""]", WADConst.BINamespaceManager.xmlnsmgr)
             If TypeOf lParamNode Is System.Xml.XmlElement Then
                 lItemName = CType(lParamNode, System.Xml.XmlElement).GetAttribute("value")
             End If
@@ -1202,6 +1202,7 @@ LookForCommandParam:
                         Else
                             ' if no type try to find a param (cmd) with value!
                             ' -------------------------------------------------
+                            lType = String.Empty
                             If lTempChildNode.HasChildNodes Then
 
                                 Dim lTempSUBlChildNodeList As System.Xml.XmlNodeList
@@ -1564,13 +1565,14 @@ LookIfLOC:
                                         '    Parameters of the current command to the new command!
                                         '------------------------------------------------------------------------------------------------
                                         lSUBchildcommandELEM = CType(lSUBchildNODE, System.Xml.XmlElement)
+                                        lParamName = Nothing
                                         If lSUBchildcommandELEM.HasAttribute("name") Then
                                             lParamName = lSUBchildcommandELEM.GetAttribute("name")
                                         ElseIf lSUBchildcommandELEM.HasAttribute("NAME") Then
                                             lParamName = lSUBchildcommandELEM.GetAttribute("NAME")
                                         End If
 
-                                        If Not lParamName Is Nothing OrElse Not lParamName Is String.Empty Then
+                                        If Not lParamName Is Nothing AndAlso Not lParamName Is String.Empty Then
                                             ' Parameter marking in the script begin with CMD_000001 .. etc. – if you wonder why: these were only marks for the conversion scripts
                                             ' use special regularexpression
                                             ' ----------
@@ -1662,7 +1664,7 @@ LookIfLOC:
         ''' Splits only on '&amp;', so parts joined by ';', blanks or '*' stay inside one parameter.
         ''' Example: "X=1&amp;Y&amp;Z=a=b" gives X=1, Y="" and Z="". A part with no '=', or with
         ''' more than one, keeps only the text before the first '=' as its name and gets an empty
-        ''' value.
+        ''' value. Returns the value of a CMD part in upper case, the command's type, or Nothing.
         ''' </summary>
         Private Function SplitCommandSequenceStringsIntoParameters(ByRef iParentXmlElement As System.Xml.XmlElement, ByVal iContentToSplit As String) As String
             Dim lResultingParentString As String
@@ -1695,6 +1697,7 @@ LookIfLOC:
                         lParamName = lValueSplit(0)
                         lParamValue = ""
                 End Select
+                If lParamName.ToUpper.Equals("CMD") Then lResultingParentString = lParamValue.ToUpper
 
                 ' Empty parts, from "&&" or from a leading or trailing '&', have an empty name and
                 ' add nothing.
@@ -2496,7 +2499,7 @@ LookIfLOC:
                 lPosofEnd = lScript.IndexOf(":SAP_BW_TEXT]", lCurrentPOS)
 
                 If Not (lScript.Substring(lCurrentPOS - 1).StartsWith("""" + "[SAP_BW_TEXT:") AndAlso lScript.Substring(lPosofEnd).StartsWith(":SAP_BW_TEXT]" + """")) Then
-                    lCurrentPOS = lPosofEnd
+                    lCurrentPOS = lPosofEnd + ":SAP_BW_TEXT]".Length
                     Continue While
                 End If
 
