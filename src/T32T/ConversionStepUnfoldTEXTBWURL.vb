@@ -2492,20 +2492,20 @@ LookIfLOC:
 
             Dim lCurrentPOS As Integer = 0
 
-            While lCurrentPOS > 0 AndAlso lCurrentPOS < lScript.Length AndAlso lScript.IndexOf("[SAP_BW_TEXT:", lCurrentPOS) >= 0 _
+            While lCurrentPOS >= 0 AndAlso lCurrentPOS < lScript.Length AndAlso lScript.IndexOf("[SAP_BW_TEXT:", lCurrentPOS) >= 0 _
                     AndAlso lScript.IndexOf(":SAP_BW_TEXT]", lCurrentPOS) > 0
 
                 lPosofSTART = lScript.IndexOf("[SAP_BW_TEXT:", lCurrentPOS)
                 lPosofEnd = lScript.IndexOf(":SAP_BW_TEXT]", lCurrentPOS)
 
-                If Not (lScript.Substring(lCurrentPOS - 1).StartsWith("""" + "[SAP_BW_TEXT:") AndAlso lScript.Substring(lPosofEnd).StartsWith(":SAP_BW_TEXT]" + """")) Then
+                If Not (lScript.Substring(lPosofSTART - 1).StartsWith("""" + "[SAP_BW_TEXT:") AndAlso lScript.Substring(lPosofEnd).StartsWith(":SAP_BW_TEXT]" + """")) Then
                     lCurrentPOS = lPosofEnd + ":SAP_BW_TEXT]".Length
                     Continue While
                 End If
 
 
                 'the start of the URL is in the actual iValue
-                Dim lstartPos As Integer = lCurrentPOS + "[SAP_BW_TEXT:".Length
+                Dim lstartPos As Integer = lPosofSTART + "[SAP_BW_TEXT:".Length
                 Dim lLength As Integer = lPosofEnd - lstartPos
 
                 lTEXTCMD = System.Xml.XmlConvert.DecodeName(lScript.Substring(lstartPos, lLength))
@@ -2529,7 +2529,7 @@ LookIfLOC:
                         lProg = lMatch.Groups(2).Value
                         lKey = lMatch.Groups(1).Value
                     Else
-                        lCurrentPOS = lCurrentPOS + 2
+                        lCurrentPOS = lPosofEnd + ":SAP_BW_TEXT]".Length
                         Continue While
                     End If
 
@@ -2539,7 +2539,7 @@ LookIfLOC:
 
                 collectText(lEL, lBWTEXT, iInjectList, lProg, lKey)
                 lScript = lScript.Remove(lPosofSTART - 1, lPosofEnd + "[SAP_BW_TEXT:".Length + 1 - lPosofSTART + 1)
-                lScript.Insert(lPosofSTART - 1, lBWTEXT)
+                lScript = lScript.Insert(lPosofSTART - 1, lBWTEXT)
 
                 lCurrentPOS = lPosofSTART + lBWTEXT.Length
 
