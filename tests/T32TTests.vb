@@ -275,4 +275,62 @@ Public Class T32TTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub UnfoldStepSplitsTypesAndCleansUpCommands()
+        Dim lNs As XmlNamespaceManager = Nothing
+        Dim lDoc As XmlDocument = Load(RunStep(12, Bisp(
+            "<p id=""a""><bi:command type=""RESET_DATA_PROVIDER""><bi:param name=""DATA_PROVIDER"" value=""DP""/></bi:command>" &
+            "<bi:command type=""SET_FILTER""><bi:param name=""FILTER_VALUE"" value=""1""/></bi:command></p>" &
+            "<p id=""b""><bi:command type=""RESET_DATA_PROVIDER""><bi:param name=""DATA_PROVIDER"" value=""DP""/></bi:command></p>" &
+            "<p id=""c""><bi:command type=""RESET_DATA_PROVIDER""><bi:param name=""DATA_PROVIDER"" value=""""><bi:text program=""ZP"" key=""ZK""/></bi:param>" &
+            "<bi:param name=""FILTER_VALUE"" value=""2""/></bi:command></p>" &
+            "<p id=""d""><bi:command type=""SET_FILTER""><bi:param name=""FILTER_VALUE"" value=""3""/>" &
+            "<bi:param name=""CMD_1"" value=""DATA_PROVIDER=DP2&amp;FILTER_IOBJNM=0C&amp;CMD=EXPAND""/><bi:param name=""CMD_2"" value=""SET_DATA_PROVIDER""/></bi:command>" &
+            "<bi:command type=""SET_FILTER""><bi:text program=""ZP"" key=""ZK""/><bi:param name=""FILTER_VALUE"" value=""4""/></bi:command></p>" &
+            "<p id=""e""><bi:command type=""RESET_ITEM""><bi:param name=""item"" value=""T1""/></bi:command>" &
+            "<bi:command type=""RESET_ITEM""><bi:param name=""DATA_PROVIDER"" value=""DP""/></bi:command></p>" &
+            "<bi:item name=""T1"" type=""CL_RSR_WWW_ITEM_GRID""/>")), lNs)
+
+        ' a reset next to a filter command is dropped, also when another reset without one follows
+        Assert.Empty(lDoc.SelectNodes("//h:p[@id='a']/bi:command[@type='RESET_DATA_PROVIDER']", lNs))
+        Assert.Single(lDoc.SelectNodes("//h:p[@id='b']/bi:command[@type='RESET_DATA_PROVIDER']", lNs))
+        ' the data provider copied to the split-off filter command keeps its subtree
+        Assert.Empty(lDoc.SelectNodes("//h:p[@id='c']/bi:command[@type='RESET_DATA_PROVIDER']", lNs))
+        Assert.Equal("ZK", lDoc.SelectSingleNode("//h:p[@id='c']/bi:command[@type='SET_FILTER']/bi:param[@name='DATA_PROVIDER']/bi:text/@key", lNs).Value)
+        ' a command sequence part is typed by its CMD pair
+        Dim lCmd As XmlElement = CType(lDoc.SelectSingleNode("//h:p[@id='d']/bi:command[@type='EXPAND']", lNs), XmlElement)
+        Assert.Equal("DP2", lCmd.SelectSingleNode("bi:param[@name='DATA_PROVIDER']/@value", lNs).Value)
+        Assert.Empty(lCmd.SelectNodes("bi:param[@name='CMD']", lNs))
+        ' a command whose first child has no name holds no sequence marker
+        Dim lLast As XmlElement = CType(lDoc.SelectSingleNode("//h:p[@id='d']/bi:command[bi:text]", lNs), XmlElement)
+        Assert.Equal("4", lLast.SelectSingleNode("bi:param[@name='FILTER_VALUE']/@value", lNs).Value)
+        Assert.Null(lLast.NextSibling)
+        ' the item of a reset is found whatever the case of its parameter name
+        Assert.NotNull(lDoc.SelectSingleNode("//bi:item[@__temporary='X'][@type='CL_RSR_WWW_ITEM_GRID']", lNs))
+        Assert.Equal(2, lDoc.SelectNodes("//h:p[@id='e']/bi:command[@type='RESET_ITEM']/bi:param[@name='ANCHORID']", lNs).Count)
+
+        ' untyped commands beside an LDOC command are no LDOC commands
+        lDoc = Load(RunStep(12, "<bi:bisp xmlns:bi=""" & cBI & """ xmlns=""" & cH & """>" &
+            "<bi:command><bi:param name=""DATA_PROVIDER"" value=""DP""/></bi:command>" &
+            "<bi:command type=""LDOC""><bi:param name=""TEMPLATE_ID"" value=""T""/></bi:command>" &
+            "<bi:command><bi:param name=""DATA_PROVIDER"" value=""DP""/></bi:command><html><head/><body/></html></bi:bisp>"), lNs)
+        Assert.Equal(2, lDoc.SelectNodes("/bi:bisp/bi:command[@type='RESET_DATA_PROVIDER']", lNs).Count)
+        Assert.Empty(lDoc.SelectNodes("//bi:command[@type='SET_DATA_PROVIDER']", lNs))
+    End Sub
+
+    <Fact>
+    Public Sub UnfoldStepNamesTextMarkersInScripts()
+        Dim lNs As XmlNamespaceManager = Nothing
+        Dim lDoc As XmlDocument = Load(RunStep(12, Bisp(
+            "<script type=""text/javascript"">var a = 1; // PROGRAM=ZX KEY=ZY" & vbLf &
+            "var t = ""[SAP_BW_TEXT:_x0020_PROGRAM_x003D__x0022_ZP_x0022__x0020_KEY_x003D__x0022_ZK_x0022_:SAP_BW_TEXT]"";</script>" &
+            "<script type=""text/javascript"">var b = ""[SAP_BW_TEXT:_x0020_PROGRAM_x003D_ZA:SAP_BW_TEXT]"";" & vbLf &
+            "var u = ""[SAP_BW_TEXT:_x0020_PROGRAM_x003D_ZQ_x0020_KEY_x003D_ZL:SAP_BW_TEXT]"";</script>")), lNs)
+        Dim lVar As XmlElement = CType(lDoc.SelectSingleNode("//h:body/bi:javascriptvariable[bi:text[@program='ZP'][@key='ZK']]", lNs), XmlElement)
+        Assert.StartsWith("BISPJSVAR_BWTEXT_", lVar.GetAttribute("name"))
+        Assert.Equal("var a = 1; // PROGRAM=ZX KEY=ZY" & vbLf & "var t = " & lVar.GetAttribute("name") & ";", lDoc.SelectSingleNode("//h:script", lNs).InnerText)
+        ' a marker without a key is passed over, the next one is still read
+        Assert.NotNull(lDoc.SelectSingleNode("//h:body/bi:javascriptvariable[bi:text[@program='ZQ'][@key='ZL']]", lNs))
+    End Sub
+
 End Class
