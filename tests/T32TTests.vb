@@ -194,6 +194,11 @@ Public Class T32TTests
         Assert.Equal("LDOC", lCmd.GetAttribute("type"))
         Assert.Equal("a&b", lCmd.SelectSingleNode("bi:param[@name='TEMPLATE_ID']/@value", lNs).Value)
         Assert.Equal("1", lCmd.SelectSingleNode("bi:param[@name='X']/@value", lNs).Value)
+        ' a value may begin with cmd=, and an empty value keeps the pairs after it
+        lDoc = Load(RunStep(11, Bisp("<a href=""cmd=ldoc&amp;x=&amp;y=2"">c</a>")), lNs)
+        Dim lPath As String = "//h:a/bi:attribute[@name='href']/bi:command[@type='LDOC']/bi:param[@name='{0}']/@value"
+        Assert.Equal("", lDoc.SelectSingleNode(String.Format(lPath, "X"), lNs).Value)
+        Assert.Equal("2", lDoc.SelectSingleNode(String.Format(lPath, "Y"), lNs).Value)
     End Sub
 
     <Fact>
@@ -304,16 +309,6 @@ Public Class T32TTests
             RunStep(3, "<a href='<SAP_BW_URL CMD=R>' target=""t"">r</a>"))
         Assert.Equal("<a  target=""t""><bi:jspattribute name=""href""><SAP_BW_URL CMD=R/></bi:jspattribute>r</a>",
             RunStep(3, "<a href=<SAP_BW_URL CMD=R> target=""t"">r</a>"))
-    End Sub
-
-    <Fact>
-    Public Sub HandmadeCommandsStartingTheValueOrWithEmptyValuesAreConverted()
-        Dim lNs As XmlNamespaceManager = Nothing
-        Dim lDoc As XmlDocument = Load(RunStep(11, Bisp("<a href=""cmd=ldoc&amp;x=&amp;y=2"">c</a>")), lNs)
-        Dim lCmd As XmlElement = CType(lDoc.SelectSingleNode("//h:a/bi:attribute[@name='href']/bi:command", lNs), XmlElement)
-        Assert.Equal("LDOC", lCmd.GetAttribute("type"))
-        Assert.Equal("", lCmd.SelectSingleNode("bi:param[@name='X']/@value", lNs).Value)
-        Assert.Equal("2", lCmd.SelectSingleNode("bi:param[@name='Y']/@value", lNs).Value)
     End Sub
 
     <Fact>
