@@ -416,12 +416,11 @@ Friend Class ConversionStepMIGTRANSFORM1
 
             ' Server errors are logged and not rethrown. Whatever the tables hold is stored, but
             ' pLoaded is set only when the call returned, so a call that threw is made again.
-            Dim lBlnCalled As Boolean = False
             Try
                 CommunicationFactory.RZX2.RZX2_TEMPLATE_GET(lNProv, lStrmessage, _
                                                             litparams, lttemplate, ltblobdata, ltblobinfo, _
                                                             ltitem, ltitemattr, ltitemblobdata, ltitemblobinfo, letparams)
-                lBlnCalled = True
+                pLoaded = True
             Catch ex As Exception
                 Log.Debug.Exception(ex)
             End Try
@@ -437,7 +436,6 @@ Friend Class ConversionStepMIGTRANSFORM1
             ptitemblobdata = ltitemblobdata
             ptitemblobinfo = ltitemblobinfo
             petparams = letparams
-            pLoaded = lBlnCalled
         End If 'load once
     End Sub
 
