@@ -1061,7 +1061,7 @@ LookForCommandParam:
                 If TypeOf lTempNode Is System.Xml.XmlElement Then
                     lTempElem = CType(lTempNode, System.Xml.XmlElement)
                     Dim lTempName As String
-                    lTempName = CType(lTempElem, System.Xml.XmlElement).GetAttribute("name")
+                    lTempName = lTempElem.GetAttribute("name")
                     If Not lTempName Is Nothing OrElse Not lTempName Is String.Empty Then
                         If iMultiple Then
 
