@@ -35,11 +35,8 @@ Namespace T32T
         Friend Overrides Function Execute() As Boolean
             ResetList()
 
-            Dim lStep As String
-
-            lStep = oTextIn
             Dim lXDM As New com.sap.bi.et.common.BExXMLServices.BExXMLDoc
-            lXDM.LoadXml(lStep)
+            lXDM.LoadXml(oTextIn)
 
             ' unfold SAP_BW_URL 
             SAP_BW_URLInAttributes(lXDM.DocumentElement)
@@ -1778,9 +1775,7 @@ LookIfLOC:
             ' marker's place. Once any marker is found, the whole text node is removed, including
             ' any text around the markers.
             Dim lOriginalContent As String
-            Dim lCurrentContent As String
             lOriginalContent = iText.Value
-            lCurrentContent = CStr(lOriginalContent.Clone())
             Const BWTEXT_START As String = "[SAP_BW_TEXT:"
             Const BWTEXT_END As String = ":SAP_BW_TEXT]"
 
@@ -2150,10 +2145,8 @@ LookIfLOC:
                         lAtEndReached = True
                     End If
                     If Not lAtEndReached Then
-                        Dim lX As String
-                        lX = CStr(lArgValue.Clone())
-                        If lX.Trim(New Char() {"'"c}) Is String.Empty Then
-                            lArgValue = lX.Trim(New Char() {"'"c})
+                        If lArgValue.Trim(New Char() {"'"c}) Is String.Empty Then
+                            lArgValue = lArgValue.Trim(New Char() {"'"c})
                         End If
                         lArgList.Add(New String() {lArgName, lArgValue})
                     End If
@@ -2352,8 +2345,6 @@ LookIfLOC:
             ' script text, quotes included, by a new JavaScript variable name. It also collects a
             ' bi:javascriptvariable holding the matching command. Markers not wrapped in double
             ' quotes are skipped.
-            Dim lEL As System.Xml.XmlElement
-            lEL = iel
 
             'find [SAP_BW_URL: ''bi_command=chart...:SAP_BW_URL]
 
@@ -2411,7 +2402,7 @@ LookIfLOC:
                 lScript = lScript.Remove(lPosofSTART - 1, lPosofEnd + "[SAP_BW_URL:".Length + 1 - lPosofSTART + 1)
                 lScript = lScript.Insert(lPosofSTART - 1, lBWURL)
 
-                collectCommand(lEL, lBWURL, lArgList, iInjectList, lfull)
+                collectCommand(iel, lBWURL, lArgList, iInjectList, lfull)
                 ' Scanning resumes right after the inserted name, so the name is never scanned
                 ' again.
                 lCurrentPOS = lPosofSTART + lBWURL.Length
@@ -2476,9 +2467,6 @@ LookIfLOC:
         ''' <remarks>
         ''' </remarks>
         Private Sub SAP_BW_TEXTInScript(ByVal iel As System.Xml.XmlElement, ByVal iInjectList As ArrayList)
-            Dim lEL As System.Xml.XmlElement
-            lEL = iel
-
             Dim lTEXTCMD As String 'SAP_BW_TEXT text string
 
             Dim lPosofSTART As Integer = -1
@@ -2537,7 +2525,7 @@ LookIfLOC:
 
                 lBWTEXT = MakeNewJSVarName("BWTEXT")
 
-                collectText(lEL, lBWTEXT, iInjectList, lProg, lKey)
+                collectText(iel, lBWTEXT, iInjectList, lProg, lKey)
                 lScript = lScript.Remove(lPosofSTART - 1, lPosofEnd + "[SAP_BW_TEXT:".Length + 1 - lPosofSTART + 1)
                 lScript = lScript.Insert(lPosofSTART - 1, lBWTEXT)
 
