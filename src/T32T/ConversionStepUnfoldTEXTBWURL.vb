@@ -2609,10 +2609,10 @@ LookIfLOC:
                 Appl.Log.Debug.Assert(TypeOf lBehaviour(0) Is System.Xml.XmlElement, "No information provided", "")
                 Appl.Log.Debug.Assert(TypeOf lBehaviour(1) Is System.Xml.XmlElement, "No information provided", "")
                 Dim lel As System.Xml.XmlElement
-                Dim lILELB As System.Xml.XmlElement
+                Dim lInsertBefore As System.Xml.XmlElement
                 lel = CType(lBehaviour(0), System.Xml.XmlElement)
-                lILELB = CType(lBehaviour(1), System.Xml.XmlElement)
-                lILELB.ParentNode.InsertBefore(lel, lILELB)
+                lInsertBefore = CType(lBehaviour(1), System.Xml.XmlElement)
+                lInsertBefore.ParentNode.InsertBefore(lel, lInsertBefore)
             Next
         End Sub
 
