@@ -173,7 +173,7 @@ Namespace T32T
             ' check if filter command is next to them
             ' ---------------------------------------
             Dim lTempNode As System.Xml.XmlNode
-            Dim lParentElement As System.Xml.XmlElement
+            Dim lResetCommandElem As System.Xml.XmlElement
             Dim lNextFilterCommand As System.Xml.XmlNode
 
 
@@ -185,13 +185,13 @@ Namespace T32T
             Next
             For Each lTempNode In lDirectResetNodes
                 If TypeOf lTempNode Is System.Xml.XmlElement Then
-                    lParentElement = CType(lTempNode, System.Xml.XmlElement)
+                    lResetCommandElem = CType(lTempNode, System.Xml.XmlElement)
 
                     ' The path looks at all sibling commands, before or after this one, not only
                     ' the next one.
-                    lNextFilterCommand = lParentElement.SelectSingleNode("../bi:command[@type=""SET_FILTER""]", BINamespaceManager.xmlnsmgr)
+                    lNextFilterCommand = lResetCommandElem.SelectSingleNode("../bi:command[@type=""SET_FILTER""]", BINamespaceManager.xmlnsmgr)
                     If lNextFilterCommand Is Nothing Then
-                        lNextFilterCommand = lParentElement.SelectSingleNode("../bi:command[@type=""SET_DATAPROVIDER_PROPERTIES""]", BINamespaceManager.xmlnsmgr)
+                        lNextFilterCommand = lResetCommandElem.SelectSingleNode("../bi:command[@type=""SET_DATAPROVIDER_PROPERTIES""]", BINamespaceManager.xmlnsmgr)
                     End If
                     If lNextFilterCommand Is Nothing Then
                         ' A command without such a sibling is kept; the next one is examined.
@@ -203,7 +203,7 @@ Namespace T32T
                     Dim lParameterList As System.Xml.XmlNodeList
                     Dim lTempParamNODE As System.Xml.XmlNode
 
-                    lParameterList = lParentElement.SelectNodes("bi:param", BINamespaceManager.xmlnsmgr)
+                    lParameterList = lResetCommandElem.SelectNodes("bi:param", BINamespaceManager.xmlnsmgr)
                     ' Only bi:param children count toward the limit of two; other child elements
                     ' are ignored.
                     If lParameterList.Count <= 2 Then
@@ -228,7 +228,7 @@ Namespace T32T
                         If (lFoundDataProviderParam AndAlso lParameterList.Count = 1) OrElse _
                             (lFoundDataProviderParam And lFoundMultiParam And lParameterList.Count = 2) Then
                             ' mark for deletion!
-                            markElementForDeletion(lParentElement, lParentElement.ParentNode)
+                            markElementForDeletion(lResetCommandElem, lResetCommandElem.ParentNode)
                         End If
                     End If
                 End If
