@@ -111,14 +111,12 @@ Friend Class ConversionStepMIGTRANSFORM1
         Dim lStrXMLIntermediateDoc As String = oTextIn 'intermediate result of the conversion
 
         ' applying the transformations to the lines sent to the migration consultant
-        ' step 0: Add migration logic namespace
         lStrXMLIntermediateDoc = AddCCNamespace(lStrXMLIntermediateDoc)
 
         ' loading the converted document
         Dim lXMLPageDoc As New BExXMLDoc
         lXMLPageDoc.LoadXml(lStrXMLIntermediateDoc)
 
-        'steps 1 - 5: Process sMIGXSLT transformations
         Dim lXmlElement As System.Xml.XmlElement
 
         ' FIRST STEP CAN ALWAYS BE EXECUTED. IT ADDS INFORMATION FOR THE MIGRATION
