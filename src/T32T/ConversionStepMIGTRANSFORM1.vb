@@ -568,7 +568,7 @@ Friend Class ConversionStepMIGTRANSFORM1
                     ' find strings for blobs
                     Dim LXDOHashtable As New System.Collections.Hashtable
                     For Each lChartitem As System.Xml.XmlElement In lChartitems
-                        Dim ItemNameOfChartCustomizing As String = CType(lChartitem, System.Xml.XmlElement).GetAttribute("name")
+                        Dim ItemNameOfChartCustomizing As String = lChartitem.GetAttribute("name")
                         ' If no BLOBID equals the item name, lIntIndex stays -1 and the item gets
                         ' no chart customizing.
                         Dim lIntIndex As Integer = -1
@@ -633,7 +633,7 @@ Friend Class ConversionStepMIGTRANSFORM1
                     Next
                     ' place the parsed blob info to right pos
                     For Each lChartitem As System.Xml.XmlElement In lChartitems
-                        Dim ItemNameOfChartCustomizing As String = CType(lChartitem, System.Xml.XmlElement).GetAttribute("name")
+                        Dim ItemNameOfChartCustomizing As String = lChartitem.GetAttribute("name")
 
                         ' Chart items without a blob or with an unparsable one have no entry and
                         ' are skipped.
@@ -644,7 +644,7 @@ Friend Class ConversionStepMIGTRANSFORM1
                         If Not lChartitem.SelectSingleNode("./bi:param[@name=""CHART_CUSTOMIZING""]", BINamespaceManager.xmlnsmgr) Is Nothing Then
                             Log.Debug.Fail("there was a chart customizing node in the 3.x format????")
                         ElseIf Not lchartCustomizing Is Nothing Then
-                            Dim lXMLElementfo As System.Xml.XmlElement = CType(lChartitem.OwnerDocument.CreateElement("bi", "param", "http://xml.sap.com/2005/01/bi/wad/bisp"), System.Xml.XmlElement)
+                            Dim lXMLElementfo As System.Xml.XmlElement = lChartitem.OwnerDocument.CreateElement("bi", "param", "http://xml.sap.com/2005/01/bi/wad/bisp")
 
                             lXMLElementfo.SetAttribute("name", "CHART_CUSTOMIZING")
                             lChartitem.AppendChild(lXMLElementfo)
