@@ -582,7 +582,7 @@ Friend Class ConversionStepMIGTRANSFORM1
                         Next
                         If lIntIndex = -1 Then Continue For
                         Dim lDomDocForchartcustomizing As New XmlDocument()
-                        Dim lBlnParseerror As Boolean = True
+                        Dim lBlnParsed As Boolean = True
                         Try
 
                             lDomDocForchartcustomizing.LoadXml(lstrings(lIntIndex))
@@ -594,13 +594,13 @@ Friend Class ConversionStepMIGTRANSFORM1
                                 ' the last character is > its most probable, that "</SAPChartCustomizing>" was not in this string, therefor the element is omitted
 
                                 Message.MsgBox(WADR3Text.WADText("580", "The Chart Customizing for Chart Item '&1' is invalid.", lChartitem.GetAttribute("name")) & " " & WADR3Text.WADText("581", "It will not be part of the migrated Template. ") & " " & WADR3Text.WADText("582", "Please adjust, then try to migrate the Template again."), MsgBoxStyle.Critical)
-                                lBlnParseerror = False
+                                lBlnParsed = False
                             Else
                                 'cut of unneccesary trailing characters
                                 Dim lIntIndex2 As Integer = lStrInvalidString.IndexOf("</SAPChartCustomizing>")
                                 If lIntIndex2 = -1 Then
                                     Message.MsgBox(WADR3Text.WADText("580", "The Chart Customizing for Chart Item '&1' is invalid.", lChartitem.GetAttribute("name")) & " " & WADR3Text.WADText("581", "It will not be part of the migrated Template. ") & " " & WADR3Text.WADText("582", "Please adjust, then try to migrate the Template again."), MsgBoxStyle.Critical)
-                                    lBlnParseerror = False
+                                    lBlnParsed = False
                                 Else
                                     ' Keeps the text up to and including "</SAPChartCustomizing>"
                                     ' (22 characters) plus one more character. That extra
@@ -614,14 +614,14 @@ Friend Class ConversionStepMIGTRANSFORM1
                                     Catch e2 As Exception
                                         Message.MsgBox(WADR3Text.WADText("580", "The Chart Customizing for Chart Item '&1' is invalid.", lChartitem.GetAttribute("name")) & " " & WADR3Text.WADText("581", "It will not be part of the migrated Template. ") & " " & WADR3Text.WADText("582", "Please adjust, then try to migrate the Template again."), MsgBoxStyle.Critical)
 
-                                        lBlnParseerror = False
+                                        lBlnParsed = False
                                     End Try
 
                                 End If
                             End If
 
                         End Try
-                        If lBlnParseerror Then
+                        If lBlnParsed Then
                             ' Hashtable.Add throws on a duplicate key, so two chart items with the
                             ' same name raise an ArgumentException here.
                             LXDOHashtable.Add(ItemNameOfChartCustomizing, lDomDocForchartcustomizing.DocumentElement)
