@@ -237,17 +237,17 @@ Friend Class ConversionStepMIGTRANSFORM1
 
         Dim lNode As XmlNode
         Dim lXmlElement As XmlElement
-        Dim lStrDATAPACKETAttAttribute As String
+        Dim lStrTypeAttribute As String
 
 
         For Each lNode In lNodeList
             If (TypeOf (lNode) Is XmlElement) Then
                 lXmlElement = CType(lNode, XmlElement)
                 '<bi:item name="11" type="CL_RSR_WWW_TEMPLATE_PROPERTIES">
-                lStrDATAPACKETAttAttribute = lXmlElement.GetAttribute("type")
+                lStrTypeAttribute = lXmlElement.GetAttribute("type")
                 ' GetAttribute returns an empty string for a missing attribute, so items without a
                 ' type and items with an empty type are both commented out.
-                If lStrDATAPACKETAttAttribute Is Nothing OrElse lStrDATAPACKETAttAttribute.Equals(String.Empty) Then
+                If lStrTypeAttribute Is Nothing OrElse lStrTypeAttribute.Equals(String.Empty) Then
                     CommentXmlElement(lXmlElement)
                 End If
             End If
@@ -260,8 +260,8 @@ Friend Class ConversionStepMIGTRANSFORM1
             If (TypeOf (lNode) Is XmlElement) Then
                 lXmlElement = CType(lNode, XmlElement)
 
-                lStrDATAPACKETAttAttribute = lXmlElement.GetAttribute("type")
-                If lStrDATAPACKETAttAttribute Is Nothing OrElse lStrDATAPACKETAttAttribute.Equals(String.Empty) Then
+                lStrTypeAttribute = lXmlElement.GetAttribute("type")
+                If lStrTypeAttribute Is Nothing OrElse lStrTypeAttribute.Equals(String.Empty) Then
                     CommentXmlElement(lXmlElement)
 
                 End If
