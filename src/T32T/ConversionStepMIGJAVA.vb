@@ -26,10 +26,9 @@ Namespace T32T
 		Friend Overrides Function Execute() As Boolean
 
 			ResetList()
-			Dim XMPIN As String = oTextIn
 			Dim xmldoc As New BExXMLServices.BExXMLDoc
 			' Loading here makes malformed input throw before any server call.
-			xmldoc.LoadXml(XMPIN)
+			xmldoc.LoadXml(oTextIn)
 
 			Dim iState As Integer = 0
 			Dim iMsg As String = ""

@@ -562,8 +562,7 @@ Friend Class ConversionStepMIGTRANSFORM1
 
                         ' Blob bytes are decoded as UTF-8 after the leading zero bytes are
                         ' removed.
-                        Dim llstring As String = EscapingServices.DecUTF8ByteArrayToString(lByteData)
-                        lstrings.Add(llstring)
+                        lstrings.Add(EscapingServices.DecUTF8ByteArrayToString(lByteData))
                     Next
                     ' find strings for blobs
                     Dim LXDOHashtable As New System.Collections.Hashtable

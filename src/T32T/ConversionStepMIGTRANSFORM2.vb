@@ -34,9 +34,8 @@ Namespace T32T
         Friend Overrides Function Execute() As Boolean
             ResetList()
 
-            Dim lTextIn As String = oTextIn
             Dim lxmlDoc1 As New BExXMLDoc()
-            lxmlDoc1.LoadXml(lTextIn)
+            lxmlDoc1.LoadXml(oTextIn)
 
             Dim lXsltIndex As Int32
             ' Stylesheets 5 to 8 of the array shared with the first migration step run in index
