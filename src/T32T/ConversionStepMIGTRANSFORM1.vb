@@ -111,14 +111,12 @@ Friend Class ConversionStepMIGTRANSFORM1
         Dim lStrXMLIntermediateDoc As String = oTextIn 'intermediate result of the conversion
 
         ' applying the transformations to the lines sent to the migration consultant
-        ' step 0: Add migration logic namespace
         lStrXMLIntermediateDoc = AddCCNamespace(lStrXMLIntermediateDoc)
 
         ' loading the converted document
         Dim lXMLPageDoc As New BExXMLDoc
         lXMLPageDoc.LoadXml(lStrXMLIntermediateDoc)
 
-        'steps 1 - 5: Process sMIGXSLT transformations
         Dim lXmlElement As System.Xml.XmlElement
 
         ' FIRST STEP CAN ALWAYS BE EXECUTED. IT ADDS INFORMATION FOR THE MIGRATION
@@ -239,17 +237,17 @@ Friend Class ConversionStepMIGTRANSFORM1
 
         Dim lNode As XmlNode
         Dim lXmlElement As XmlElement
-        Dim lStrDATAPACKETAttAttribute As String
+        Dim lStrTypeAttribute As String
 
 
         For Each lNode In lNodeList
             If (TypeOf (lNode) Is XmlElement) Then
                 lXmlElement = CType(lNode, XmlElement)
                 '<bi:item name="11" type="CL_RSR_WWW_TEMPLATE_PROPERTIES">
-                lStrDATAPACKETAttAttribute = lXmlElement.GetAttribute("type")
+                lStrTypeAttribute = lXmlElement.GetAttribute("type")
                 ' GetAttribute returns an empty string for a missing attribute, so items without a
                 ' type and items with an empty type are both commented out.
-                If lStrDATAPACKETAttAttribute Is Nothing OrElse lStrDATAPACKETAttAttribute.Equals(String.Empty) Then
+                If lStrTypeAttribute Is Nothing OrElse lStrTypeAttribute.Equals(String.Empty) Then
                     CommentXmlElement(lXmlElement)
                 End If
             End If
@@ -262,8 +260,8 @@ Friend Class ConversionStepMIGTRANSFORM1
             If (TypeOf (lNode) Is XmlElement) Then
                 lXmlElement = CType(lNode, XmlElement)
 
-                lStrDATAPACKETAttAttribute = lXmlElement.GetAttribute("type")
-                If lStrDATAPACKETAttAttribute Is Nothing OrElse lStrDATAPACKETAttAttribute.Equals(String.Empty) Then
+                lStrTypeAttribute = lXmlElement.GetAttribute("type")
+                If lStrTypeAttribute Is Nothing OrElse lStrTypeAttribute.Equals(String.Empty) Then
                     CommentXmlElement(lXmlElement)
 
                 End If
@@ -564,13 +562,12 @@ Friend Class ConversionStepMIGTRANSFORM1
 
                         ' Blob bytes are decoded as UTF-8 after the leading zero bytes are
                         ' removed.
-                        Dim llstring As String = EscapingServices.DecUTF8ByteArrayToString(lByteData)
-                        lstrings.Add(llstring)
+                        lstrings.Add(EscapingServices.DecUTF8ByteArrayToString(lByteData))
                     Next
                     ' find strings for blobs
                     Dim LXDOHashtable As New System.Collections.Hashtable
                     For Each lChartitem As System.Xml.XmlElement In lChartitems
-                        Dim ItemNameOfChartCustomizing As String = CType(lChartitem, System.Xml.XmlElement).GetAttribute("name")
+                        Dim ItemNameOfChartCustomizing As String = lChartitem.GetAttribute("name")
                         ' If no BLOBID equals the item name, lIntIndex stays -1 and the item gets
                         ' no chart customizing.
                         Dim lIntIndex As Integer = -1
@@ -584,7 +581,7 @@ Friend Class ConversionStepMIGTRANSFORM1
                         Next
                         If lIntIndex = -1 Then Continue For
                         Dim lDomDocForchartcustomizing As New XmlDocument()
-                        Dim lBlnParseerror As Boolean = True
+                        Dim lBlnParsed As Boolean = True
                         Try
 
                             lDomDocForchartcustomizing.LoadXml(lstrings(lIntIndex))
@@ -596,13 +593,13 @@ Friend Class ConversionStepMIGTRANSFORM1
                                 ' the last character is > its most probable, that "</SAPChartCustomizing>" was not in this string, therefor the element is omitted
 
                                 Message.MsgBox(WADR3Text.WADText("580", "The Chart Customizing for Chart Item '&1' is invalid.", lChartitem.GetAttribute("name")) & " " & WADR3Text.WADText("581", "It will not be part of the migrated Template. ") & " " & WADR3Text.WADText("582", "Please adjust, then try to migrate the Template again."), MsgBoxStyle.Critical)
-                                lBlnParseerror = False
+                                lBlnParsed = False
                             Else
                                 'cut of unneccesary trailing characters
                                 Dim lIntIndex2 As Integer = lStrInvalidString.IndexOf("</SAPChartCustomizing>")
                                 If lIntIndex2 = -1 Then
                                     Message.MsgBox(WADR3Text.WADText("580", "The Chart Customizing for Chart Item '&1' is invalid.", lChartitem.GetAttribute("name")) & " " & WADR3Text.WADText("581", "It will not be part of the migrated Template. ") & " " & WADR3Text.WADText("582", "Please adjust, then try to migrate the Template again."), MsgBoxStyle.Critical)
-                                    lBlnParseerror = False
+                                    lBlnParsed = False
                                 Else
                                     ' Keeps the text up to and including "</SAPChartCustomizing>"
                                     ' (22 characters) plus one more character. That extra
@@ -616,14 +613,14 @@ Friend Class ConversionStepMIGTRANSFORM1
                                     Catch e2 As Exception
                                         Message.MsgBox(WADR3Text.WADText("580", "The Chart Customizing for Chart Item '&1' is invalid.", lChartitem.GetAttribute("name")) & " " & WADR3Text.WADText("581", "It will not be part of the migrated Template. ") & " " & WADR3Text.WADText("582", "Please adjust, then try to migrate the Template again."), MsgBoxStyle.Critical)
 
-                                        lBlnParseerror = False
+                                        lBlnParsed = False
                                     End Try
 
                                 End If
                             End If
 
                         End Try
-                        If lBlnParseerror Then
+                        If lBlnParsed Then
                             ' Hashtable.Add throws on a duplicate key, so two chart items with the
                             ' same name raise an ArgumentException here.
                             LXDOHashtable.Add(ItemNameOfChartCustomizing, lDomDocForchartcustomizing.DocumentElement)
@@ -635,7 +632,7 @@ Friend Class ConversionStepMIGTRANSFORM1
                     Next
                     ' place the parsed blob info to right pos
                     For Each lChartitem As System.Xml.XmlElement In lChartitems
-                        Dim ItemNameOfChartCustomizing As String = CType(lChartitem, System.Xml.XmlElement).GetAttribute("name")
+                        Dim ItemNameOfChartCustomizing As String = lChartitem.GetAttribute("name")
 
                         ' Chart items without a blob or with an unparsable one have no entry and
                         ' are skipped.
@@ -646,7 +643,7 @@ Friend Class ConversionStepMIGTRANSFORM1
                         If Not lChartitem.SelectSingleNode("./bi:param[@name=""CHART_CUSTOMIZING""]", BINamespaceManager.xmlnsmgr) Is Nothing Then
                             Log.Debug.Fail("there was a chart customizing node in the 3.x format????")
                         ElseIf Not lchartCustomizing Is Nothing Then
-                            Dim lXMLElementfo As System.Xml.XmlElement = CType(lChartitem.OwnerDocument.CreateElement("bi", "param", "http://xml.sap.com/2005/01/bi/wad/bisp"), System.Xml.XmlElement)
+                            Dim lXMLElementfo As System.Xml.XmlElement = lChartitem.OwnerDocument.CreateElement("bi", "param", "http://xml.sap.com/2005/01/bi/wad/bisp")
 
                             lXMLElementfo.SetAttribute("name", "CHART_CUSTOMIZING")
                             lChartitem.AppendChild(lXMLElementfo)
