@@ -41,7 +41,7 @@ Public Class T32TConverterIn10
         ' The run order. 12 (UNFOLDTEXTBWURL) is not in the list, so running this order skips that
         ' step, though GetConvStep still creates it when asked for that number. The values must
         ' match EnumSteps below.
-        oOrderSteps = New Integer() {1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 13, 14}
+        oOrderSteps = New Integer() {EnumSteps.MASKURLTEXT, EnumSteps.PREFIXMIMES, EnumSteps.ATTRIBSWRAP, EnumSteps.NAMESPACEBW, EnumSteps.INSERTROOT, EnumSteps.PARSEJSPDOC, EnumSteps.READXML, EnumSteps.XMLBIIT, EnumSteps.DETERMINEBASETYPE, EnumSteps.FOLDPARAMETERS, EnumSteps.HANDMADECOMMANDS, EnumSteps.MIGTRANSFORM1, EnumSteps.MIGTRANSFORM2}
         oTraceSW = New TraceSwitch("WADT32TCONVERTER10IN", "Wad T3ConverterIn10 ( 3.x Template) ")
     End Sub
 
