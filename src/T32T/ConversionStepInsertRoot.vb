@@ -9,7 +9,7 @@ Imports System.Windows.Forms  'um ex auszulösen
 Imports com.sap.bi.et.common
 Imports com.sap.bi.et.common.appl
 
-Namespace t32t
+Namespace T32T
 	''' <summary>
 	''' Converts the bi:tags> and JSP elementless style blocks into 
 	''' bi:root elementstyle blocks with appropriate namespace declarations 
