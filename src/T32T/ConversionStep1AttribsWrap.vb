@@ -31,7 +31,6 @@ Namespace T32T
             ' Marks the step as not yet run until all rewrites have finished.
             oState = IWADConversion.EnumState.Initial
             Me.ResetList()
-            Dim Result As Boolean 'Is Initialized to false by compiler
 
             Dim lstrippedString As String = oTextIn
 
@@ -59,8 +58,7 @@ Namespace T32T
             ' "//>". The Replace above reduces that to "/>".
             oTextOut = lstrippedString
             oState = IWADConversion.EnumState.Executed
-            Result = True
-            Return Result
+            Return True
         End Function
 
 

@@ -44,11 +44,10 @@ Namespace T32T
 
 			ResetList()
 
-			Dim XMP As String = oTextIn
 			Dim xmldoc As New BExXMLServices.BExXMLDoc
 			' The input must be well-formed XML: LoadXml throws otherwise, and oTextOut is not
 			' set.
-			xmldoc.LoadXml(XMP)
+			xmldoc.LoadXml(oTextIn)
 
 			CommandsInAttributes(xmldoc.DocumentElement)
 

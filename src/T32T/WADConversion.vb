@@ -22,7 +22,6 @@ Namespace T32T
         End Sub
 
         Friend Overrides Function Execute() As Boolean
-            Dim _Retval As Boolean
             Me.ResetList()
             Dim lTxt As String = Me.oTextIn
             Dim lInpat, lRepat As String
@@ -80,8 +79,7 @@ Namespace T32T
             Me.oTextOut = lTxt
 
             Me.oState = IWADConversion.EnumState.Executed
-            _Retval = True
-            Return _Retval
+            Return True
         End Function
 
 
@@ -172,7 +170,6 @@ Namespace T32T
         Private Shared msReplacements As String() = {"SAP_BW_TEXT", "SAP_BW_URL", "CWWorksetPage", "ArrayValue", "ArrayValuesWorksetPage", "CWValues", "TemplateName", "TypeName", "ReportKey", "ReportName", "IsNew", "DisplayTitle", "IsInitial"}
 
         Friend Overrides Function Execute() As Boolean
-            Dim _Retval As Boolean
             Me.ResetList()
             'Insert NS-Prefix bi:, replacing the opening bracket for each BI-Tag-Name
             Dim lTxt As String = Me.oTextIn
@@ -221,8 +218,7 @@ Namespace T32T
             'Ends
             Me.oTextOut = lTxt
             Me.oState = IWADConversion.EnumState.Executed
-            _Retval = True
-            Return _Retval
+            Return True
         End Function
 
 
