@@ -179,8 +179,8 @@ Namespace T32T
 
             ' The match index is taken from the text before the replacement. It still points at
             ' the replaced span in the new text, because nothing before that index changed.
-            BExTextServices.Index2LinePos(lStep, iMatch.Index, lStpCol, lStpRow)
-            RecordStep(oTraceSW, IWADConversionStep.EnumStepState.OK, iComment, iMatch.Index, lStpCol, lStpRow, iMatch.Length, lPrior, lStep, iMatch.Value)
+            BExTextServices.Index2LinePos(lStep, iMatch.Index, lStpRow, lStpCol)
+            RecordStep(oTraceSW, IWADConversionStep.EnumStepState.OK, iComment, iMatch.Index, lStpRow, lStpCol, iMatch.Length, lPrior, lStep, iMatch.Value)
         End Sub
 
         Private Function DoRegEx(ByVal iInput As String, ByVal iInpat As String, ByVal iRepat As String, Optional ByVal iOptions As System.Text.RegularExpressions.RegexOptions = _
