@@ -119,28 +119,28 @@ Namespace T32T
 			Dim StaticPart As String = BispDetail.Groups(1).Value
 
 			For Each key As String In PrefixesHash.Keys
-				Dim lntpc As String = PrefixesHash(key)
+				Dim lns As String = PrefixesHash(key)
 
 				'mapping to 'http://xml.sap.com/2005/01/bi/wad/bisp' done now already 
-				If key = "bi" AndAlso lntpc <> "http://xml.sap.com/2005/01/bi/wad/bisp" Then
-					If lntpc <> cBIJSPTLD AndAlso _
-							lntpc <> cBIJSPTLD2 AndAlso _
-							lntpc <> cBIJSPTLDURN Then
+				If key = "bi" AndAlso lns <> "http://xml.sap.com/2005/01/bi/wad/bisp" Then
+					If lns <> cBIJSPTLD AndAlso _
+							lns <> cBIJSPTLD2 AndAlso _
+							lns <> cBIJSPTLDURN Then
 						Message.MsgBox("Template namespace bi: mapped to unknown namespace, please relabel !", MsgBoxStyle.OkOnly, Nothing)
 					End If
-					lntpc = "http://xml.sap.com/2005/01/bi/wad/bisp"
+					lns = "http://xml.sap.com/2005/01/bi/wad/bisp"
 				End If
 
 
 				' Tag library names become URNs, e.g. "mytags.tld" becomes
 				' "urn:jsptld:mytags.tld".
-				If Not lntpc.StartsWith("urn:jsptld:") AndAlso _
-						lntpc <> "http://xml.sap.com/2005/01/bi/wad/bisp" AndAlso _
-						lntpc <> "http://java.sun.com/JSP/Page" Then
-					lntpc = "urn:jsptld:" & lntpc
+				If Not lns.StartsWith("urn:jsptld:") AndAlso _
+						lns <> "http://xml.sap.com/2005/01/bi/wad/bisp" AndAlso _
+						lns <> "http://java.sun.com/JSP/Page" Then
+					lns = "urn:jsptld:" & lns
 				End If
 
-				Dim Newpart As String = "xmlns:" & key & "=""" & lntpc & """"
+				Dim Newpart As String = "xmlns:" & key & "=""" & lns & """"
 
 				'analyse old: old part: [group1]
 				Dim looreg As New Regex(Regex.Escape("xmlns:" & key & "=""") & "([^""]*)""")
@@ -148,9 +148,9 @@ Namespace T32T
 				' An existing declaration is kept, with a warning if its URI differs, and no new
 				' declaration is added for that prefix.
 				If loomat.Success Then
-					If loomat.Groups(1).Value <> lntpc Then
+					If loomat.Groups(1).Value <> lns Then
 						Message.MsgBox("Warning, nonmatching Namespace: " & _
-							"Source: " & loomat.Groups(1).Value & " <> " & lntpc, MsgBoxStyle.OkOnly, Nothing)
+							"Source: " & loomat.Groups(1).Value & " <> " & lns, MsgBoxStyle.OkOnly, Nothing)
 					End If
 
 				Else
@@ -166,10 +166,10 @@ Namespace T32T
 			lStep = lStep.Insert(BispDetail.Groups(1).Index, StaticPart)
 
 			Dim iline As Integer
-			Dim iColon As Integer
-			BExTextServices.Index2LinePos(lPrior, BispDetail.Index, iline, iColon)
+			Dim iPos As Integer
+			BExTextServices.Index2LinePos(lPrior, BispDetail.Index, iline, iPos)
 			RecordStep(oTraceSW, IWADConversionStep.EnumStepState.OK, "Namespaces inserted: " & _
-						StaticPart, BispDetail.Index, iline, iColon, BispDetail.Length, _
+						StaticPart, BispDetail.Index, iline, iPos, BispDetail.Length, _
 						lPrior, lStep, BispDetail.Value)
 
 			oTextOut = lStep
