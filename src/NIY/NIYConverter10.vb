@@ -7,7 +7,7 @@ Imports com.sap.bi.et.wad.conv.NIY
 
 Namespace NIY
     ''' <summary>
-    ''' A converter that is not implemented: its one step, NIY (see NIYConverter10.2.vb), passes
+    ''' A converter that is not implemented: its one step, NIY (see NIYConverter10.Steps.vb), passes
     ''' the text through, and ExecuteStep returns False, so a run ends Aborted.
     ''' </summary>
     Partial Public Class NIYConverter10
