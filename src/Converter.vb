@@ -264,13 +264,13 @@ Public MustInherit Class Converter
             ' non-public instance constructor taking (Integer, step table, TraceSwitch).
             If (oSteps(iNo) Is Nothing) Then
                 Dim lCI As System.Reflection.ConstructorInfo
-                lCI = CType(oTypes(iNo).GetConstructor(System.Reflection.BindingFlags.DeclaredOnly Or
+                lCI = oTypes(iNo).GetConstructor(System.Reflection.BindingFlags.DeclaredOnly Or
                     System.Reflection.BindingFlags.Instance Or
                     System.Reflection.BindingFlags.NonPublic Or
                     System.Reflection.BindingFlags.OptionalParamBinding,
                     Type.DefaultBinder, System.Reflection.CallingConventions.Standard,
                     New Type() {GetType(Integer), GetType(CONVERSIONLOG.CONVERSIONSTEPDataTable), GetType(TraceSwitch)},
-                    New System.Reflection.ParameterModifier() {}), System.Reflection.ConstructorInfo)
+                    New System.Reflection.ParameterModifier() {})
                 oSteps(iNo) = CType(lCI.Invoke(New Object() {iNo, oDtaCONVERSIONSTEPS, oTraceSW}), IWADConversionStep)
             End If
 

@@ -25,7 +25,7 @@ Partial Public Class NIYConverter10
     End Sub
     Friend Overrides Function ExecuteStep(ByVal iNo As Integer) As Boolean
         Dim lStep As IWADConversionStep = Nothing
-        lStep = CType(GetConvStep(iNo), IWADConversionStep)
+        lStep = GetConvStep(iNo)
         DoExec(lStep)
     End Function
     Protected Overrides Function GetConvStep(ByVal iNo As Integer) As IWADConversionStep
