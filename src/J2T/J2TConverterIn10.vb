@@ -92,19 +92,19 @@ Namespace J2T
             Dim lStep As ConversionStep = Nothing
             Select Case iNo
                 Case EnumSteps.JSPTAGLIB
-                    If mSteJSPTagLib Is Nothing Then mSteJSPTagLib = New ConversionStep1TagPrefixes(1, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                    If mSteJSPTagLib Is Nothing Then mSteJSPTagLib = New ConversionStep1TagPrefixes(EnumSteps.JSPTAGLIB, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                     lStep = mSteJSPTagLib
                 Case EnumSteps.ATTRIBSWRAP
-                    If mSteJSPATTRIBSWRAP Is Nothing Then mSteJSPATTRIBSWRAP = New ConversionStep1AttribsWrap(2, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                    If mSteJSPATTRIBSWRAP Is Nothing Then mSteJSPATTRIBSWRAP = New ConversionStep1AttribsWrap(EnumSteps.ATTRIBSWRAP, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                     lStep = mSteJSPATTRIBSWRAP
                 Case EnumSteps.JSPDIRECTIVES
-                    If mSteJSPDIRECTIVES Is Nothing Then mSteJSPDIRECTIVES = New ConversionStepJSPDirectives(4, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                    If mSteJSPDIRECTIVES Is Nothing Then mSteJSPDIRECTIVES = New ConversionStepJSPDirectives(EnumSteps.JSPDIRECTIVES, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                     lStep = mSteJSPDIRECTIVES
                 Case EnumSteps.JSPCOMMENTS
-                    If mSteJSPCOMMENTS Is Nothing Then mSteJSPCOMMENTS = New ConversionStepJSPCommentsMask(3, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                    If mSteJSPCOMMENTS Is Nothing Then mSteJSPCOMMENTS = New ConversionStepJSPCommentsMask(EnumSteps.JSPCOMMENTS, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                     lStep = mSteJSPCOMMENTS
                 Case EnumSteps.JSPSCRIPTINGELEMENTS
-                    If mSteJSPSCRIPTINGELEMENTS Is Nothing Then mSteJSPSCRIPTINGELEMENTS = New ConversionStepJSPScriptingElements(5, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                    If mSteJSPSCRIPTINGELEMENTS Is Nothing Then mSteJSPSCRIPTINGELEMENTS = New ConversionStepJSPScriptingElements(EnumSteps.JSPSCRIPTINGELEMENTS, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                     lStep = mSteJSPSCRIPTINGELEMENTS
                 Case EnumSteps.INSERTROOT
                     ' This checks only that the tag-lib step object exists, not that it has run.
@@ -117,7 +117,7 @@ Namespace J2T
                         Exit Function
                     End If
                     If mSteINSERTROOT Is Nothing Then
-                        mSteINSERTROOT = New ConversionStepInsertRoot(6, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                        mSteINSERTROOT = New ConversionStepInsertRoot(EnumSteps.INSERTROOT, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                         ' The prefix table is handed over only when this step is first created. It
                         ' is not handed over again on later runs.
                         CType(mSteINSERTROOT, ConversionStepInsertRoot).PrefixesHash = CType(mSteJSPTagLib, ConversionStep1TagPrefixes).JSPPrefixes
@@ -133,7 +133,7 @@ Namespace J2T
                             End If
                         End If
                     End If
-                    If mStePARSEJSPDOC Is Nothing Then mStePARSEJSPDOC = New ConversionStepPARSEJSPDOC(7, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                    If mStePARSEJSPDOC Is Nothing Then mStePARSEJSPDOC = New ConversionStepPARSEJSPDOC(EnumSteps.PARSEJSPDOC, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                     lStep = mStePARSEJSPDOC
             End Select
             Me.DoExec(lStep)
@@ -162,19 +162,19 @@ Namespace J2T
             Dim lStep As ConversionStep = Nothing
             Select Case iNo
                 Case EnumSteps.JSPTAGLIB
-                    If mSteJSPTagLib Is Nothing Then mSteJSPTagLib = New ConversionStep1TagPrefixes(1, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                    If mSteJSPTagLib Is Nothing Then mSteJSPTagLib = New ConversionStep1TagPrefixes(EnumSteps.JSPTAGLIB, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                     lStep = mSteJSPTagLib
                 Case EnumSteps.ATTRIBSWRAP
-                    If mSteJSPATTRIBSWRAP Is Nothing Then mSteJSPATTRIBSWRAP = New ConversionStep1AttribsWrap(2, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                    If mSteJSPATTRIBSWRAP Is Nothing Then mSteJSPATTRIBSWRAP = New ConversionStep1AttribsWrap(EnumSteps.ATTRIBSWRAP, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                     lStep = mSteJSPATTRIBSWRAP
                 Case EnumSteps.JSPDIRECTIVES
-                    If mSteJSPDIRECTIVES Is Nothing Then mSteJSPDIRECTIVES = New ConversionStepJSPDirectives(4, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                    If mSteJSPDIRECTIVES Is Nothing Then mSteJSPDIRECTIVES = New ConversionStepJSPDirectives(EnumSteps.JSPDIRECTIVES, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                     lStep = mSteJSPDIRECTIVES
                 Case EnumSteps.JSPCOMMENTS
-                    If mSteJSPCOMMENTS Is Nothing Then mSteJSPCOMMENTS = New ConversionStepJSPCommentsMask(3, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                    If mSteJSPCOMMENTS Is Nothing Then mSteJSPCOMMENTS = New ConversionStepJSPCommentsMask(EnumSteps.JSPCOMMENTS, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                     lStep = mSteJSPCOMMENTS
                 Case EnumSteps.JSPSCRIPTINGELEMENTS
-                    If mSteJSPSCRIPTINGELEMENTS Is Nothing Then mSteJSPSCRIPTINGELEMENTS = New ConversionStepJSPScriptingElements(5, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                    If mSteJSPSCRIPTINGELEMENTS Is Nothing Then mSteJSPSCRIPTINGELEMENTS = New ConversionStepJSPScriptingElements(EnumSteps.JSPSCRIPTINGELEMENTS, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                     lStep = mSteJSPSCRIPTINGELEMENTS
                 Case EnumSteps.INSERTROOT
                     If mSteJSPTagLib Is Nothing Then
@@ -184,7 +184,7 @@ Namespace J2T
                         Exit Function
                     End If
                     If mSteINSERTROOT Is Nothing Then
-                        mSteINSERTROOT = New ConversionStepInsertRoot(6, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                        mSteINSERTROOT = New ConversionStepInsertRoot(EnumSteps.INSERTROOT, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                         CType(mSteINSERTROOT, ConversionStepInsertRoot).PrefixesHash = CType(mSteJSPTagLib, ConversionStep1TagPrefixes).JSPPrefixes
                     End If
                     lStep = mSteINSERTROOT
@@ -196,7 +196,7 @@ Namespace J2T
                             End If
                         End If
                     End If
-                    If mStePARSEJSPDOC Is Nothing Then mStePARSEJSPDOC = New ConversionStepPARSEJSPDOC(7, Me.oDtaCONVERSIONSTEPS, oTraceSW)
+                    If mStePARSEJSPDOC Is Nothing Then mStePARSEJSPDOC = New ConversionStepPARSEJSPDOC(EnumSteps.PARSEJSPDOC, Me.oDtaCONVERSIONSTEPS, oTraceSW)
                     lStep = mStePARSEJSPDOC
             End Select
             Return (lStep)
