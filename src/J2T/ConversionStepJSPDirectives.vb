@@ -91,7 +91,7 @@ Namespace J2T
             Dim mInRegEx As Regex = New Regex(iInpat)
             Dim mOutstr As String = iInput
             Dim ctr As Integer = 0
-            While (Regex.Matches(mOutstr, iInpat).Count > 0) And (ctr < 100)
+            While (Regex.Matches(mOutstr, iInpat).Count > 0) And (ctr < cEndlesslimit)
                 ctr += 1
                 Dim mmatch As Match = mInRegEx.Match(mOutstr, 0)
                 oCount += 1
