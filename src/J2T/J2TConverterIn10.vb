@@ -217,7 +217,7 @@ Namespace J2T
                     Me.Reset()
                 End If
 
-                If oLastNo < 0 OrElse oLastNo + 1 = u.StepNO OrElse com.sap.bi.et.common.BExTrace.TrcBatch.TraceError OrElse (Message.MsgBox(" Last Step <> Previous Step, Continue anyway? ", 3) = 6) Then
+                If oLastNo < 0 OrElse oLastNo + 1 = u.StepNO OrElse com.sap.bi.et.common.BExTrace.TrcBatch.TraceError OrElse (Message.MsgBox(" Last Step <> Previous Step, Continue anyway? ", MsgBoxStyle.YesNoCancel) = MsgBoxResult.Yes) Then
                     u.TextIN = oCurrText
                     u.Execute()
                     Me.oLastState = u.State
