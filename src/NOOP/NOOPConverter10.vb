@@ -20,7 +20,6 @@ Namespace NOOP
             MyBase.New("NOOP No Operation", "NOOPCONVERTER10")
             oOrderSteps = New Integer() {}
             oTypes = New System.Type() {}
-            ' This switch name is shared with NIYConverter10, so both read the same trace setting.
             oTraceSW = New TraceSwitch("WADNOOPConversion", "Wad Dummy Conversion")
             InitArrays()
         End Sub
