@@ -34,7 +34,7 @@ Partial Public Class WADctlConversionInVerbose
 #Region "JSPTaglib"
     Private Sub btnExecJSPTaglib_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnExecJSPTaglib.Click
         ' Step 1 fills mHashJSPPREFIXES, so the prefix list is rebuilt after each run of it.
-        ConverterIn10.ExecuteStep(1)
+        ConverterIn10.ExecuteStep(J2T.J2TConverterIn10.EnumSteps.JSPTAGLIB)
         cmbJSPPREFIXES.DataSource = Nothing
         cmbJSPPREFIXES.Items.Clear()
         ' Unbind before clearing, because WinForms refuses to change Items while a DataSource is
@@ -47,7 +47,7 @@ Partial Public Class WADctlConversionInVerbose
     End Sub
 
     Private Sub btnExecAttrib_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bntExecAttrib.Click
-        ConverterIn10.ExecuteStep(2)
+        ConverterIn10.ExecuteStep(J2T.J2TConverterIn10.EnumSteps.ATTRIBSWRAP)
     End Sub
 
     Private mfrmJSPTaglib As FrmConversionStepDetail
@@ -80,7 +80,7 @@ Partial Public Class WADctlConversionInVerbose
 
 #Region "Directives"
     Private Sub btnExecJSPDIRECTIVES_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExecJSPDIRECTIVES.Click
-        ConverterIn10.ExecuteStep(4)
+        ConverterIn10.ExecuteStep(J2T.J2TConverterIn10.EnumSteps.JSPDIRECTIVES)
     End Sub
 
     Private mfrmJSPDIRECTIVES As FrmConversionStepDetail
@@ -93,7 +93,7 @@ Partial Public Class WADctlConversionInVerbose
     Private Sub btnExecJSPCOMMENTS_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExecJSPCOMMENTS.Click
         ' Comments run as step 3, before directives as step 4, although this region comes later in
         ' the file.
-        ConverterIn10.ExecuteStep(3)
+        ConverterIn10.ExecuteStep(J2T.J2TConverterIn10.EnumSteps.JSPCOMMENTS)
     End Sub
 
     Private mfrmJSPCOMMENTS As FrmConversionStepDetail
@@ -104,7 +104,7 @@ Partial Public Class WADctlConversionInVerbose
 
 #Region "ScriptingElements"
     Private Sub btnExecJSPSCRIPTINGELEMENTS_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExecJSPSCRIPTINGELEMENTS.Click
-        ConverterIn10.ExecuteStep(5)
+        ConverterIn10.ExecuteStep(J2T.J2TConverterIn10.EnumSteps.JSPSCRIPTINGELEMENTS)
     End Sub
 
     Private mfrmJSPSCRIPTINGELEMENTS As FrmConversionStepDetail
@@ -115,7 +115,7 @@ Partial Public Class WADctlConversionInVerbose
 
 #Region "InsertRoot"
     Private Sub btnExecINSERTROOT_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnExecInsertRoot.Click
-        ConverterIn10.ExecuteStep(6)
+        ConverterIn10.ExecuteStep(J2T.J2TConverterIn10.EnumSteps.INSERTROOT)
     End Sub
 
     Private mfrmINSERTROOT As FrmConversionStepDetail
@@ -133,7 +133,7 @@ Partial Public Class WADctlConversionInVerbose
 
 #Region "Parse"
     Private Sub btnEXECParse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnEXECParse.Click
-        ConverterIn10.ExecuteStep(7)
+        ConverterIn10.ExecuteStep(J2T.J2TConverterIn10.EnumSteps.PARSEJSPDOC)
     End Sub
 #End Region
 
