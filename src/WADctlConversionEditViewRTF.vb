@@ -338,7 +338,7 @@ Partial Public Class WADctlConversionEditViewRTF
                 End If
 
 
-                If WADDialogStarter.ShowDialog(CType(dlg, System.Windows.Forms.Form), Me, Nothing, Nothing) = CType(DialogResult.OK, Windows.Forms.DialogResult) Then
+                If WADDialogStarter.ShowDialog(dlg, Me, Nothing, Nothing) = DialogResult.OK Then
 
                     Me.ocxRTFHTML.Text = sInput
                     lblError.Text = WADR3Text.WADText("855", "No Errors Detected")
@@ -463,7 +463,7 @@ Partial Public Class WADctlConversionEditViewRTF
             dlg.sEdit = ictlEVRTF.ocxRTFHTML.Text
             dlg.sParse = ParsedStringText
             dlg.sOrig = ictlEVRTF.oStringOrig
-            If WADDialogStarter.ShowDialog(CType(dlg, System.Windows.Forms.Form), ictlEVRTF, Nothing, Nothing) <> CType(DialogResult.OK, Windows.Forms.DialogResult) Then
+            If WADDialogStarter.ShowDialog(dlg, ictlEVRTF, Nothing, Nothing) <> DialogResult.OK Then
                 Return False
             End If
         End If
