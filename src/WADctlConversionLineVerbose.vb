@@ -133,7 +133,7 @@ Friend Class WADctlConversionLineVerbose
     '''shows diff-viewer
     ''' </summary>
     ''' <remarks></remarks>
-    Private Sub btnDiffJSPTaglib_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDiffOutInStage.Click
+    Private Sub btnDiffOutInStage_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDiffOutInStage.Click
         Call ShowDiffViewer(mConversionStep)
     End Sub
 
