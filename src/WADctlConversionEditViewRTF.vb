@@ -222,8 +222,6 @@ Partial Public Class WADctlConversionEditViewRTF
             iOutput = wadconst.WADHTMLEntities.CleanseParseOutput(iOutput)
             iOutput = WADHTMLEntities.RemoveDoubleTitleIfOneIsEmpty(iOutput)
 
-            Dim xTw As New XmlTextWriter(New StringWriter)
-
             errxml.LoadXml(iConAltered.errxml.InnerXml)
         Catch ex As System.Exception
             Log.Push(Log.Level.Error, "Parser Exception, probably due to wrong XML input -> reporting Error", Nothing)
@@ -644,7 +642,6 @@ Partial Public Class WADctlConversionEditViewRTF
 		If Args.str <> String.Empty Then
 			com.sap.bi.et.common.BExSB.BExSBMgr.SetStatusBarWAD(BExSB.BExSBMsg.EnumBEXSBState.convert3, Args.str, BExSB.BExSBMsg.EnumBEXSBFocusBehaviour.focuscontrol_flexible)
 		End If
-		Dim s As String = Me.ocxRTFHTML.Text
 
 		cPos = CalcIndexFromLinePos(Me.ocxRTFHTML.Text, Args.Row, Args.Col)
 

@@ -32,8 +32,6 @@ Public Class WADctlConversionVerbose
             LCLV_TEMP_LABEL.ConverterIn = iForm.Converter
             LCLV_TEMP_LABEL.ConversionStep = LCLV_TEMP_LABEL.ConverterIn.ConvStep(i)
             iForm.SuspendLayout()
-            Dim lnLeft As Integer = 10
-            Dim lnYPos As Integer = 10 + (20 * (i))
             ' Each new row goes to child index 0 and so is docked last. That keeps the rows in
             ' step order from top to bottom.
             LCLV_TEMP_LABEL.Dock = DockStyle.Top
