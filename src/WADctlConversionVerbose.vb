@@ -28,15 +28,15 @@ Public Class WADctlConversionVerbose
             SetButton(iForm, i)
         End Sub
         Private Sub SetButton(ByVal iForm As WADctlConversionVerbose, ByVal i As Integer)
-            Dim LCLV_TEMP_LABEL As New WADctlConversionLineVerbose
-            LCLV_TEMP_LABEL.ConverterIn = iForm.Converter
-            LCLV_TEMP_LABEL.ConversionStep = LCLV_TEMP_LABEL.ConverterIn.ConvStep(i)
+            Dim lLineCtl As New WADctlConversionLineVerbose
+            lLineCtl.ConverterIn = iForm.Converter
+            lLineCtl.ConversionStep = lLineCtl.ConverterIn.ConvStep(i)
             iForm.SuspendLayout()
             ' Each new row goes to child index 0 and so is docked last. That keeps the rows in
             ' step order from top to bottom.
-            LCLV_TEMP_LABEL.Dock = DockStyle.Top
-            iForm.Panel1.Controls.Add(LCLV_TEMP_LABEL)
-            iForm.Panel1.Controls.SetChildIndex(LCLV_TEMP_LABEL, 0)
+            lLineCtl.Dock = DockStyle.Top
+            iForm.Panel1.Controls.Add(lLineCtl)
+            iForm.Panel1.Controls.SetChildIndex(lLineCtl, 0)
             iForm.ResumeLayout(False)
         End Sub
     End Class
