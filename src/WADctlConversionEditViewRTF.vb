@@ -222,8 +222,6 @@ Partial Public Class WADctlConversionEditViewRTF
             iOutput = wadconst.WADHTMLEntities.CleanseParseOutput(iOutput)
             iOutput = WADHTMLEntities.RemoveDoubleTitleIfOneIsEmpty(iOutput)
 
-            Dim xTw As New XmlTextWriter(New StringWriter)
-
             errxml.LoadXml(iConAltered.errxml.InnerXml)
         Catch ex As System.Exception
             Log.Push(Log.Level.Error, "Parser Exception, probably due to wrong XML input -> reporting Error", Nothing)
@@ -338,7 +336,7 @@ Partial Public Class WADctlConversionEditViewRTF
                 End If
 
 
-                If WADDialogStarter.ShowDialog(CType(dlg, System.Windows.Forms.Form), Me, Nothing, Nothing) = CType(DialogResult.OK, Windows.Forms.DialogResult) Then
+                If WADDialogStarter.ShowDialog(dlg, Me, Nothing, Nothing) = DialogResult.OK Then
 
                     Me.ocxRTFHTML.Text = sInput
                     lblError.Text = WADR3Text.WADText("855", "No Errors Detected")
@@ -463,7 +461,7 @@ Partial Public Class WADctlConversionEditViewRTF
             dlg.sEdit = ictlEVRTF.ocxRTFHTML.Text
             dlg.sParse = ParsedStringText
             dlg.sOrig = ictlEVRTF.oStringOrig
-            If WADDialogStarter.ShowDialog(CType(dlg, System.Windows.Forms.Form), ictlEVRTF, Nothing, Nothing) <> CType(DialogResult.OK, Windows.Forms.DialogResult) Then
+            If WADDialogStarter.ShowDialog(dlg, ictlEVRTF, Nothing, Nothing) <> DialogResult.OK Then
                 Return False
             End If
         End If
@@ -644,7 +642,6 @@ Partial Public Class WADctlConversionEditViewRTF
 		If Args.str <> String.Empty Then
 			com.sap.bi.et.common.BExSB.BExSBMgr.SetStatusBarWAD(BExSB.BExSBMsg.EnumBEXSBState.convert3, Args.str, BExSB.BExSBMsg.EnumBEXSBFocusBehaviour.focuscontrol_flexible)
 		End If
-		Dim s As String = Me.ocxRTFHTML.Text
 
 		cPos = CalcIndexFromLinePos(Me.ocxRTFHTML.Text, Args.Row, Args.Col)
 
