@@ -79,7 +79,7 @@ Namespace T32T
             Dim mInRegEx As Regex = New Regex(iInpat)
             Dim mOutstr As String = iInput
             Dim ctr As Integer = 0
-            While (mInRegEx.Matches(mOutstr).Count > 0) And (ctr < 100)
+            While (mInRegEx.Matches(mOutstr).Count > 0) And (ctr < cEndlesslimit)
                 ctr += 1
                 Dim mmatch As Match = mInRegEx.Match(mOutstr, 0)
                 oCount += 1

@@ -432,7 +432,7 @@ Namespace T32T
 			' Each round replaces only the first match and rescans from the start. The cap of 100
 			' rounds ends a replacement whose result matches again. Every round is logged as its
 			' own entry.
-			While r.Matches(lStep).Count > 0 And j < 100
+			While r.Matches(lStep).Count > 0 And j < cEndlesslimit
 				j += 1
 				'try to match the whole again
 				m = r.Match(lStep, 0)
@@ -457,7 +457,7 @@ Namespace T32T
 			Dim lStep As String = iInput
 			Dim lPrior As String
 
-			While r.Matches(lStep).Count > 0 And j < 100
+			While r.Matches(lStep).Count > 0 And j < cEndlesslimit
 				j += 1
 				'try to match the whole again
 				m = r.Match(lStep, 0)

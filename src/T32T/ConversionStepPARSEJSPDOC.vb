@@ -196,7 +196,7 @@ Namespace T32T
             ' Each pass replaces only the first remaining match and logs it, so every replacement
             ' gets its own log entry. At most 100 passes run per pattern, and any matches beyond
             ' that stay unchanged.
-            Do While rgx.Matches(DoRegEx).Count > 0 And lloop < 100
+            Do While rgx.Matches(DoRegEx).Count > 0 And lloop < cEndlesslimit
                 lloop = lloop + 1
                 mtchx = rgx.Match(DoRegEx, 0)
                 oCount = oCount + 1
@@ -217,7 +217,7 @@ Namespace T32T
 
             DoRegExEnc = iInput
             lloop = 0
-            Do While rgx.Matches(DoRegExEnc).Count > 0 And lloop < 100
+            Do While rgx.Matches(DoRegExEnc).Count > 0 And lloop < cEndlesslimit
                 lloop = lloop + 1
                 mtchx = rgx.Match(DoRegExEnc, 0)
                 oCount = oCount + 1

@@ -2750,7 +2750,7 @@ LookIfLOC:
 
             'Limit iteration steps to avoid deadlock (especially in case of errors)
             '----------------------------------------------------------------------
-            While lRegExpr.Matches(lWkString).Count > 0 And lLoopCnt < 100
+            While lRegExpr.Matches(lWkString).Count > 0 And lLoopCnt < cEndlesslimit
 
                 lLoopCnt += 1
                 lDOLLMatch = lRegExpr.Match(lWkString, 0)
@@ -2782,7 +2782,7 @@ LookIfLOC:
 
             'Limit iteration steps to avoid deadlock (especially in case of errors)
             '----------------------------------------------------------------------
-            While lRegExpr.Matches(lWkString).Count > 0 And lLoopCnt < 100
+            While lRegExpr.Matches(lWkString).Count > 0 And lLoopCnt < cEndlesslimit
 
                 lLoopCnt += 1
                 lDOLLMatch = lRegExpr.Match(lWkString, 0)

@@ -106,7 +106,7 @@ Namespace T32T
 
             Dim lTxt As String = iInput
             lLoopCount = 0
-            While lRgx.Matches(lTxt).Count > 0 And lLoopCount < 100
+            While lRgx.Matches(lTxt).Count > 0 And lLoopCount < cEndlesslimit
                 lLoopCount = lLoopCount + 1
                 lMatch = lRgx.Match(lTxt, 0)
                 Me.oCount += 1
@@ -136,7 +136,7 @@ Namespace T32T
 
             Dim lTxt As String = iInput
             lLoopCount = 0
-            While lRegex.Matches(lTxt).Count > 0 And lLoopCount < 100
+            While lRegex.Matches(lTxt).Count > 0 And lLoopCount < cEndlesslimit
                 lLoopCount = lLoopCount + 1
                 lMatch = lRegex.Match(lTxt, 0)
                 Me.oCount += 1
@@ -238,7 +238,7 @@ Namespace T32T
 
             Dim lTxt As String = iInput
             lLoopCount = 0
-            While (Regex.Matches(lTxt, iInpat).Count > 0) And (lLoopCount < 100)
+            While (Regex.Matches(lTxt, iInpat).Count > 0) And (lLoopCount < cEndlesslimit)
                 lLoopCount = lLoopCount + 1
                 lMatch = lRgx.Match(lTxt, 0)
                 Me.oCount += 1
