@@ -31,7 +31,7 @@ Namespace J2T
                 Return True
             End If
             If mFirst Then
-                mRemove = CBool((Message.MsgBox("For security reasons, deploying Java Code on the Server is " & vbCrLf & "not granted to a person with your authorizations," & vbCrLf & "This Template contains Java Code." & vbCrLf & "You should consider one of the alternatives to avoid Scripting Element usage:" & vbCrLf & " a) Using JSTL 1.0 / EL Elements" & vbCrLf & " b) Deploying a Tag-Library" & vbCrLf & "Regarding this Template, you have the following Options: Press " & vbCrLf & "-[Yes]to Retain the Java-Code ( publishing will remove it )" & vbCrLf & "-[No] to Remove All the Java-Code" & vbCrLf & "-[Cancel] To edit the raw file, press [Not implemented Yet]", CType(4 + 16, MsgBoxStyle), "Java Coding Authorization Check ") = 7))
+                mRemove = (Message.MsgBox("For security reasons, deploying Java Code on the Server is " & vbCrLf & "not granted to a person with your authorizations," & vbCrLf & "This Template contains Java Code." & vbCrLf & "You should consider one of the alternatives to avoid Scripting Element usage:" & vbCrLf & " a) Using JSTL 1.0 / EL Elements" & vbCrLf & " b) Deploying a Tag-Library" & vbCrLf & "Regarding this Template, you have the following Options: Press " & vbCrLf & "-[Yes]to Retain the Java-Code ( publishing will remove it )" & vbCrLf & "-[No] to Remove All the Java-Code" & vbCrLf & "-[Cancel] To edit the raw file, press [Not implemented Yet]", MsgBoxStyle.YesNo Or MsgBoxStyle.Critical, "Java Coding Authorization Check ") = MsgBoxResult.No)
                 mFirst = False
             End If
             Return Not mRemove
