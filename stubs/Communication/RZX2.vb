@@ -95,14 +95,8 @@ Namespace com.sap.bi.et.Communication.RZX2
                                      ByRef eItemBlobInfo As RSZW_BLOBINFOTable, _
                                      ByRef eEtParams As RSZW_EPAR_TMPLGETTable)
             If iItParams Is Nothing Then iItParams = New RSZW_IPAR_TMPLGETTable
-            eTemplate = New RSZW_TEMPLATETable
-            eBlobData = New RSZW_BLOBDATATable
-            eBlobInfo = New RSZW_BLOBINFOTable
-            eItem = New RSZW_ITEMTable
-            eItemAttr = New RSZW_ITEMATTRTable
-            eItemBlobData = New RSZW_BLOBDATATable
-            eItemBlobInfo = New RSZW_BLOBINFOTable
-            eEtParams = New RSZW_EPAR_TMPLGETTable
+            Dim lItParamsUnused As RSZW_IPAR_TMPLGETTable = Nothing
+            RZX2_TEMPLATE_GET_CreateTables(lItParamsUnused, eTemplate, eBlobData, eBlobInfo, eItem, eItemAttr, eItemBlobData, eItemBlobInfo, eEtParams)
             eNProv = 0
 
             Dim lStrTemplateId As String = Nothing
